@@ -35,4 +35,20 @@ Public Module MathFunctions
 		If (x / 2) = Int(x / 2) Then Return True
 	End Function
 
+	''' <summary>
+	''' Returns the smaller of two numbers
+	''' </summary>
+	Public Function Minimum(ByVal x As Double, ByVal y As Double) As Double
+		If x < y Then Return x
+		Return y
+	End Function
+
+	''' <summary>
+	''' Returns the larger of two numbers
+	''' </summary>
+	Public Function Maximum(ByVal x As Double, ByVal y As Double) As Double
+		If x > y Then Return x
+		Return y
+	End Function
+
 End Module
