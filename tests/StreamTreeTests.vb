@@ -1,5 +1,3 @@
-Imports System.IO
-
 Public Class StreamTreeTests
 
     Public Const AdditiveFile As String =
@@ -12,12 +10,6 @@ Public Class StreamTreeTests
         "B C 0.9 2 3 4" & vbLf &
         "B D 1.0 2 3 5" & vbLf &
         "C D 0.9 4 5" & vbLf
-
-    Public Shared Function TempFile(text As String) As String
-        Dim path As String = System.IO.Path.GetTempFileName()
-        File.WriteAllText(path, text)
-        Return path
-    End Function
 
     <Fact>
     Public Sub AdditiveFileGivesBackItsSectionLengths()
