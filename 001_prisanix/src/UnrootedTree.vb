@@ -338,6 +338,8 @@ Public Class UnrootedTree
         'finish the tree construction
         v = D(0, 1)
         BranchLengths(Pointer) = v
+        ' The last branch joins the two remaining clusters: each side of the string gets half of it.
+        v = v / 2
         If ID(0) < ID(1) Then
             strNexus = "(" & ID(0)
             strNexus = strNexus & ":" & v
