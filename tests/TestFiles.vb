@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' Helpers shared by the tests: temporary input files, and running code that may show a
 ''' MessageBox, which blocks a headless run until it is closed.
