@@ -34,6 +34,21 @@ Public Class DistanceMatrix
         If strPath = "" Then
             strPath = Files_GetFileNameToSaveAs("MEGA file | *.meg", "Name of File to Create")
         End If
+        ' MEGA's distance format: a header, one #ID line per population, then the lower-left rows,
+        ' each population's distances to the populations listed before it.
+        Dim i, j As Int32
+        Dim strOut As String = "#mega" & ControlChars.NewLine & "!Title " & mTitle & ";" & ControlChars.NewLine
+        strOut = strOut & "!Format DataType=Distance DataFormat=LowerLeft NTaxa=" & mNPops & ";" & ControlChars.NewLine & ControlChars.NewLine
+        For i = 0 To mNPops - 1
+            strOut = strOut & "#" & mIDs(i) & ControlChars.NewLine
+        Next i
+        For i = 1 To mNPops - 1
+            strOut = strOut & ControlChars.NewLine
+            For j = 0 To i - 1
+                strOut = strOut & " " & Format(mD(i, j), "0.0000")
+            Next j
+        Next i
+        Files_WriteToFile(strPath, strOut & ControlChars.NewLine)
     End Sub
 
 
@@ -84,9 +99,9 @@ Public Class DistanceMatrix
                 ' The population ID is the first space- or tab-delimited field of the line.
                 Strings_GetNextString(strLine, mIDs(i), " ", ControlChars.Tab, "", "", "", "")
                 strData2 = ""
-                ' Row i supplies only the i values to the left of the diagonal. Each value is
-                ' mirrored into the upper triangle, and the diagonal keeps the zero set by ReDim.
-                For j = 0 To i - 1
+                ' Row i supplies the i values to the left of the diagonal, then the diagonal
+                ' itself. Each value is mirrored into the upper triangle.
+                For j = 0 To i
                     Strings_GetNextString(strLine, strData2, " ", ControlChars.Tab, "", "", "", "")
                     mD(i, j) = CDbl(strData2)
                     mD(j, i) = mD(i, j)
