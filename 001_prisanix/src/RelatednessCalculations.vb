@@ -116,6 +116,8 @@ Public Module RelatednessCalculations
         ' that we set the frequency of these alleles using 1-sum(other frequencies)
         ' This occurs first in the genotype case where the reported genotypes are all 
         ' not estimated in our allele frequency sample
+        Return Log10(ProbGenotypesInRelatives("PARENTOFFSPRING", j1, j2, p1, p2, j1_freq, j2_freq, p1_freq, p2_freq) _
+        / ProbGenotypesInRelatives("UNRELATED", j1, j2, p1, p2, j1_freq, j2_freq, p1_freq, p2_freq))
 
     End Function
 
