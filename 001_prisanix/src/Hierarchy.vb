@@ -184,7 +184,7 @@ Public Class Hierarchy
         For iLevelSample = 1 To NLevels - 2
             For iLevelTaxon = 0 To NTaxaInLevel(iLevelSample)
                 For iTaxonSample = 0 To NSamples - 1
-                    If Containers(0, iTaxonSample, 1) = iLevelTaxon Then
+                    If Containers(0, iTaxonSample, iLevelSample) = iLevelTaxon Then
                         For iLevelTaxoninTaxon = iLevelSample To NLevels - 1
                             Containers(iLevelSample, iLevelTaxon, iLevelTaxoninTaxon) = Containers(0, iTaxonSample, iLevelTaxoninTaxon)
                         Next
