@@ -158,8 +158,8 @@ Public Module Phylogeny
 Next_b:          Next
 Next_a:      Next
         Next
-        ' Both of the last two OTUs get the whole remaining distance d as their branch length.
-        d = Dij2(0, 1)
+        ' The last two OTUs are joined by the remaining distance: each gets half of it, d.
+        d = Dij2(0, 1) / 2
         If Names(0) < Names(1) Then
             NewName = "(" & Names(0)
             NewName = NewName & ":" & d
