@@ -165,7 +165,7 @@ Public Class CGeneTree
         Next u
 
 
-        x = dij2d(0, 1)
+        x = dij2d(0, 1) / 2
 
         If ZNodes(0) < ZNodes(1) Then
             ZNodeStr = "(" & ZNodes(0)
@@ -272,7 +272,7 @@ Public Class CGeneTree
         ReDim dij(N - 1, N - 1)
 
         For i1 = 0 To N - 1
-            For i2 = 0 To N - 1
+            For i2 = i1 + 1 To N - 1
                 ' Twice the time of the shared ancestor; an ancestor at time 0.7 gives 1.4.
                 dij(i1, i2) = 2 * Times(MostRecentCommonAncestor(i1, i2))
                 dij(i2, i1) = dij(i1, i2)
@@ -730,7 +730,6 @@ Public Class CGeneTree
         ReDim Times(NNodesTotal - 1)
         ReDim Ancestors(NNodesTotal - 1)
         ReDim GeneticIDs(NNodesTotal - 1)
-        ArrayProcedures.FillArray(Times, -1)
         ArrayProcedures.FillArray(Ancestors, -1)
         ArrayProcedures.FillArray(GeneticIDs, -1)
 
@@ -763,10 +762,10 @@ Public Class CGeneTree
             For Pop1 = 0 To NSamples - 1
                 For Pop2 = 0 To NSamples - 1
                     If Pop1 <> Pop2 Then
-                        MigRateExchangeProb = m(Pop2, Pop1)
-                        ' A lineage moves from Pop1 to Pop2 at m(Pop2, Pop1) times 2 Ne(Pop1); m
-                        ' is indexed destination first.
-                        CoalesceRate = CoalesceRate + NNodesInPop(Pop1) * FracSize(Pop1) * MigRateExchangeProb * PopSize * 4 * 0.5
+                        MigRateExchangeProb = m(Pop1, Pop2)
+                        ' Back in time a lineage moves from Pop1 to Pop2 at m(Pop1, Pop2) per
+                        ' generation, so at m(Pop1, Pop2) times 2 Ne(0) per time unit.
+                        CoalesceRate = CoalesceRate + NNodesInPop(Pop1) * MigRateExchangeProb * PopSize * 4 * 0.5
                     End If
                 Next
             Next
@@ -804,8 +803,8 @@ Public Class CGeneTree
             For Pop1 = 0 To NSamples - 1
                 For Pop2 = 0 To NSamples - 1
                     If Pop1 <> Pop2 Then
-                        MigRateExchangeProb = m(Pop2, Pop1)
-                        BigSum = MigRateExchangeProb * NNodesInPop(Pop1) * FracSize(Pop1) * PopSize * 4 * 0.5 / CoalesceRate
+                        MigRateExchangeProb = m(Pop1, Pop2)
+                        BigSum = MigRateExchangeProb * NNodesInPop(Pop1) * PopSize * 4 * 0.5 / CoalesceRate
                         Cum = Cum + BigSum
                         If Cum > 1.00000001 Then Err.Raise(9999)
                         If Cum > U1 Then
