@@ -152,7 +152,7 @@ Public Class CGenotypesCoalescent
                 mNIndsPerPop(myk) = Int(MigHist.NGenesPerSample(myk) / 2)
                 If mNIndsPerPop(myk) > mMaxNIndsPerPop Then mMaxNIndsPerPop = mNIndsPerPop(myk)
             Next myk
-            ReDim mGenotypes(mNPops - 1, mMaxNIndsPerPop, mNLoci - 1, 1)
+            ReDim mGenotypes(mNPops - 1, mMaxNIndsPerPop - 1, mNLoci - 1, 1)
 
             'Iterate through all loci
             For r = 0 To mNLoci - 1
