@@ -156,11 +156,6 @@ Public Class CIsolationHistory
             SampleSizesTTT(d) = mmN
         Next
 
-        SampleSizesTTT(0) = 100
-        SampleSizesTTT(1) = 100
-        SampleSizesTTT(2) = 100
-        SampleSizesTTT(3) = 100
-
 
         With Me
             .u = mmu
