@@ -225,7 +225,7 @@ Public Class CMigrationHistory
         Dim OpenSuccessfully, bFound As Boolean
         Dim f, i, j, k As Integer 'incices
         Dim Lines() As String
-        Dim NumberToSample(), NSamples As Integer
+        Dim NumberToSample() As Integer
 
         Dim strTemp1, strTemp2, strTemp3, strTemp4 As String
 
@@ -237,6 +237,8 @@ Public Class CMigrationHistory
         If strPath = "" Then
             Call Files_ReadArrayFromTextFileSelectedByUser("Evolutionary History (*.*)|*.*", strPath, Lines, OpenSuccessfully)
             If OpenSuccessfully = False Then Exit Function
+        Else
+            Files_ReadArrayFromFilePath(strPath, Lines)
         End If
 
         'search the file to set all the needed variables
@@ -244,7 +246,7 @@ Public Class CMigrationHistory
         'get the identifier for the file
         strTemp1 = "ID="
         tempString = Arrays_StringFromArrayBeginningWith(Lines, strTemp1)
-        strID = Strings_StringAfterString(tempString, "=", False)
+        ID = Strings_StringAfterString(tempString, "=", False)
 
         'get the number of samples
         strTemp1 = "NUMBER OF SAMPLES="
@@ -276,6 +278,7 @@ Public Class CMigrationHistory
                 MsgBox("Can't decide what the mutational model is. Available choices are: IAM,  K_IAM")
                 Exit Function
         End Select
+        MutationModel = strTemp3
 
         i = Arrays_IndexOfStringBeginningWithString(Lines, "MUTATION RATE=")
         tempString = Lines(i)
@@ -311,6 +314,7 @@ Public Class CMigrationHistory
         For j = 0 To NSamples - 1
             NumberToSample(j) = tempSplit(j)
         Next
+        NGenesPerSample = NumberToSample
 
 
         'get the effective population size through time
