@@ -36,7 +36,7 @@ Public Class AlleleCountsInSample
         Next i
         ReDim AlleleCounts(NLoci, mMaxNAlleles)
         For i = 0 To NLoci - 1
-            ywork = BrokenStickNumbers(mNAlleles(i) - 1)
+            ywork = BrokenStickNumbers(mNAlleles(i))
             For j = 0 To mSampleSizes(i) - 1
                 ' The returned index is used directly as the allele column, so it must be below
                 ' the column count.
@@ -69,7 +69,14 @@ Public Class AlleleCountsInSample
     End Property
 
     Public Sub CalculateSampleSizes()
-        Err.Raise(9999)
+        Dim i As Integer
+        Dim j As Integer
+        ReDim mSampleSizes(NLoci - 1)
+        For i = 0 To NLoci - 1
+            For j = 0 To AlleleCounts.GetUpperBound(1)
+                mSampleSizes(i) += AlleleCounts(i, j)
+            Next j
+        Next i
     End Sub
 
     Public Property AlleleFrequencies() As Double(,)
@@ -96,8 +103,7 @@ Public Class AlleleCountsInSample
 
     Public Property SampleSizes() As Integer()
         Get
-            ' CalculateSampleSizes always raises 9999, so sizes must be set or come from the
-            ' simulation.
+            ' Summed from AlleleCounts per locus on first read if not set.
             If mSampleSizes Is Nothing Then CalculateSampleSizes()
             Return mSampleSizes
         End Get
@@ -139,7 +145,7 @@ Public Class AlleleCountsInSample
         For i = 0 To NLoci - 1
             s = 0
             For j = 0 To mNAlleles(i) - 1
-                f = AlleleCounts(i, j) / mSampleSizes(i)
+                f = AlleleCounts(i, j) / SampleSizes(i)
                 mAlleleFrequencies(i, j) = f
                 s += f
             Next j
@@ -152,12 +158,11 @@ Public Class AlleleCountsInSample
 
     Public Property MaxNAlleles() As Integer
         Get
-            ' Zero means not yet found, so it is derived from mNAlleles, which must already be
-            ' set.
+            ' Zero means not yet found, so it is derived from NAlleles.
             If mMaxNAlleles = 0 Then
                 Dim j As Integer
                 For j = 0 To NLoci - 1
-                    If mNAlleles(j) > mMaxNAlleles Then mMaxNAlleles = mNAlleles(j)
+                    If NAlleles(j) > mMaxNAlleles Then mMaxNAlleles = NAlleles(j)
                 Next
             End If
             Return mMaxNAlleles
