@@ -376,11 +376,10 @@ Public Class AlleleCountsInSamples
                         dblHetIJ = dblHetIJ + (AlleleFrequencies(lngPopI, lngLocus, lngAllele)) * (AlleleFrequencies(lngPopJ, lngLocus, lngAllele))
                     Next lngAllele
 
-                    ' Within-sample sums are scaled by n/(n - 1); the cross term is not. VB '/' is
-                    ' floating-point division, so 10/9 is not truncated. A sample size of 1
-                    ' divides by zero.
-                    dblHetI = dblHetI * (SampleSizes(lngPopI, lngLocus)) / (SampleSizes(lngPopI, lngLocus) - 1)
-                    dblHetJ = dblHetJ * (SampleSizes(lngPopJ, lngLocus)) / (SampleSizes(lngPopJ, lngLocus) - 1)
+                    ' Within-sample sums are corrected for sample size as (n*J - 1)/(n - 1), as
+                    ' in Hexp; the cross term is not. A sample size of 1 divides by zero.
+                    dblHetI = (dblHetI * SampleSizes(lngPopI, lngLocus) - 1) / (SampleSizes(lngPopI, lngLocus) - 1)
+                    dblHetJ = (dblHetJ * SampleSizes(lngPopJ, lngLocus) - 1) / (SampleSizes(lngPopJ, lngLocus) - 1)
 
                     'Add the values at this locus to the totals.
                     dblAvgHetI = dblAvgHetI + dblHetI
@@ -507,7 +506,7 @@ Public Class AlleleCountsInSamples
 
         'for all loci in all pops, record the number of alleles.
         For lngLocus = 0 To NLoci - 1
-            For lngAllele = 0 To NAlleles(lngLocus)
+            For lngAllele = 0 To AlleleCounts.GetUpperBound(2)
                 lngCount = 0
                 For lngPop = 0 To NPops - 1
                     lngCount = lngCount + AlleleCounts(lngPop, lngLocus, lngAllele)
@@ -555,6 +554,7 @@ Public Class AlleleCountsInSamples
             AlleleCounts(pop, locus, lngPopAllele) = AlleleCounts(pop, locus, lngPopAllele) + 1
         End If
         mblnCalculatedAlleleCountsGlobal = False
+        mblnCalculatedAlleleFrequencies = False
         ' Sample size counts gene copies, one per call.
         mSampleSizes(pop, locus) = mSampleSizes(pop, locus) + 1
     End Sub
@@ -578,6 +578,7 @@ Public Class AlleleCountsInSamples
             If NAlleles(locus) > MaxNAlleles Then
                 MaxNAlleles = NAlleles(locus)
                 ReDim Preserve AlleleIDs(NLoci - 1, MaxNAlleles - 1)
+                ReDim Preserve AlleleCounts(NPops - 1, NLoci - 1, MaxNAlleles - 1)
             End If
             AlleleIDs(locus, NAlleles(locus) - 1) = CInt(strID)
         End If
@@ -747,7 +748,7 @@ Public Class AlleleCountsInSamples
 
     ''' <summary>
     ''' Drops allele slots whose count summed over all samples is 0 and closes the gaps. The
-    ''' remaining slots keep their order.
+    ''' remaining slots keep their order and their IDs.
     ''' </summary>
     Public Sub RemoveAllelesWithZeroCount()
         Dim lngLocus As Integer
@@ -776,10 +777,12 @@ Public Class AlleleCountsInSamples
             For lngAllele = 0 To NAlleles(lngLocus) - 1
                 If Not blnRemove(lngAllele) Then
                     If lngAllele <> lngNewAllele Then
+                        AlleleIDs(lngLocus, lngNewAllele) = AlleleIDs(lngLocus, lngAllele)
                         For lngPop = 0 To NPops - 1
                             ' The target slot is never above the source, so moving left to right
                             ' never overwrites a count that has not yet been moved.
                             AlleleCounts(lngPop, lngLocus, lngNewAllele) = AlleleCounts(lngPop, lngLocus, lngAllele)
+                            AlleleCounts(lngPop, lngLocus, lngAllele) = 0
                         Next lngPop
                     End If
                     lngNewAllele = lngNewAllele + 1
@@ -787,6 +790,7 @@ Public Class AlleleCountsInSamples
             Next lngAllele
             NAlleles(lngLocus) = lngNewAllele
         Next lngLocus
+        mblnCalculatedAlleleFrequencies = False
 
         lngNewMaxAlleles = 0
         For lngLocus = 0 To NLoci - 1
@@ -794,8 +798,7 @@ Public Class AlleleCountsInSamples
         Next lngLocus
         If lngNewMaxAlleles <> MaxNAlleles Then
             MaxNAlleles = lngNewMaxAlleles
-            ' Trims the allele dimension to the new widest locus. Slots past a locus's new
-            ' NAlleles are ignored by the loops.
+            ' Trims the allele dimension to the new widest locus.
             ReDim Preserve AlleleCounts(NPops - 1, NLoci - 1, lngNewMaxAlleles - 1)
             ReDim Preserve AlleleIDs(NLoci - 1, lngNewMaxAlleles - 1)
         End If
@@ -988,9 +991,9 @@ Public Class AlleleCountsInSamples
         Next
 
         ' Count the number of loci.
-        For lngLine = 1 To intSampleEnd - 1
+        For lngLine = 1 To intSampleEnd
             strLine = strFile(lngLine)
-            If Left(strLine, 1) <> "#" Then
+            If Left(strLine, 1) <> "#" And strLine <> "" Then
                 intNLoci = intNLoci + 1
                 Strings_GetNextString(strLine, strLocusName, "SPACE", "TAB", "", "", "", "")
                 ReDim Preserve strLocusNames(intNLoci - 1)
@@ -1089,6 +1092,7 @@ Public Class AlleleCountsInSamples
             .mAlleleCounts = lngAlleleData
             .mMaxNAlleles = lngSampleSizesMax
             .mNAlleles = lngSampleSizes
+            .mPath = strPath
             ' SortAlleleIDs reads AlleleIDs, which fills IDs 1..n per locus if none are stored.
             .SortAlleleIDs()
         End With
@@ -1254,10 +1258,9 @@ Public Class AlleleCountsInSamples
                             Err.Raise(1001, , "Trying to rarefact a sample of size " & NGenes &
                                            " from a sample that has " & Ni & " genes it it.")
                         End If
-                    End If
                     ' If fewer than NGenes copies are not this allele, every subsample of NGenes
                     ' must include it, so its chance of being missed is 0.
-                    If Ni - NAi < NGenes Then
+                    ElseIf Ni - NAi < NGenes Then
                         Nu(CurrentPopulation, CurrentLocus, CurrentAllele) = 0.0
                     Else : Nu(CurrentPopulation, CurrentLocus, CurrentAllele) = 1.0
                         For thetaC = 0 To NGenes - 1
@@ -1318,7 +1321,8 @@ Public Class AlleleCountsInSamples
 
     ''' <summary>
     ''' Estimates the mean number of distinct alleles in a subsample of NGenes. It draws 1000
-    ''' subsamples per sample and locus, and NaPop ends as that mean.
+    ''' subsamples per sample and locus, and NaPop ends as that mean; NuPop ends as the mean number
+    ''' of those alleles drawn in no other sample's subsample of the same round.
     ''' </summary>
     Public Sub AllelicRichnessSamples_Simulate( _
                                             ByVal NGenes As Integer, _
@@ -1331,9 +1335,12 @@ Public Class AlleleCountsInSamples
         Dim Locus As Object
         Dim pobs() As Integer
         Dim ain() As Integer
+        Dim u As Integer
+        Dim blnPrivate As Boolean
 
         ReDim sampled(NPops - 1, NLoci - 1, MaxNAlleles - 1)
         ReDim NaPop(NPops - 1, NLoci - 1)
+        ReDim NuPop(NPops - 1, NLoci - 1)
 
         Dim nperm As Integer = 1000
 
@@ -1359,6 +1366,11 @@ Public Class AlleleCountsInSamples
                 For Locus = 0 To NLoci - 1
                     For a = 0 To NAlleles(Locus) - 1
                         If sampled(Pop, Locus, a) Then NaPop(Pop, Locus) = NaPop(Pop, Locus) + 1
+                        blnPrivate = sampled(Pop, Locus, a)
+                        For u = 0 To NPops - 1
+                            If u <> Pop And sampled(u, Locus, a) Then blnPrivate = False
+                        Next u
+                        If blnPrivate Then NuPop(Pop, Locus) = NuPop(Pop, Locus) + 1
                     Next a
                 Next Locus
             Next Pop
@@ -1368,6 +1380,7 @@ Public Class AlleleCountsInSamples
             For Locus = 0 To NLoci - 1
                 ' An allele seen in 400 of 1000 rounds adds 0.4 to NaPop.
                 NaPop(Pop, Locus) = NaPop(Pop, Locus) / nperm
+                NuPop(Pop, Locus) = NuPop(Pop, Locus) / nperm
             Next
         Next
 
