@@ -210,6 +210,7 @@ Public Class AlleleCountsTests
     <Fact>
     Public Sub Fault_AddAlleleIDWidensCounts()
         Dim d As AlleleCountsInSamples = Spam("# A" & vbLf & "L1 3 1" & vbLf & "# B" & vbLf & "L1 2 2")
+        Assert.Equal(0.75, d.AlleleFrequencies(0, 0, 0), 9)
         d.AddAlleleID(0, "5")
         Assert.Equal(3, d.NAlleles(0))
         Assert.Equal(0.0, d.AlleleFrequencies(1, 0, 2), 9)

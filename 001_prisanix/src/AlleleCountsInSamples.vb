@@ -579,6 +579,7 @@ Public Class AlleleCountsInSamples
                 MaxNAlleles = NAlleles(locus)
                 ReDim Preserve AlleleIDs(NLoci - 1, MaxNAlleles - 1)
                 ReDim Preserve AlleleCounts(NPops - 1, NLoci - 1, MaxNAlleles - 1)
+                mblnCalculatedAlleleFrequencies = False
             End If
             AlleleIDs(locus, NAlleles(locus) - 1) = CInt(strID)
         End If
