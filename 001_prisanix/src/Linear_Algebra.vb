@@ -182,11 +182,11 @@ Public Module Linear_Algebra
 		'3 row transformations if necessary - ie, the element (counter) is equal to 0.
 		For cnt = 0 To row - 1
 
-			' A zero diagonal is replaced by swapping in the first row that has a nonzero entry in
-			' this column.
+			' A zero diagonal is replaced by swapping in the first row below it that has a nonzero
+			' entry in this column.
 			If rowCheck2(cnt, cnt) = 0 Then
 
-				For Counter = 0 To row - 1
+				For Counter = cnt + 1 To row - 1
 
 					If rowCheck2(Counter, cnt) <> 0 Then
 						Holder = Counter
