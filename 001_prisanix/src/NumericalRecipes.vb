@@ -147,8 +147,8 @@ Public Module NumericalRecipes
 		   ByVal ftol As Double, ByVal MaxNFunc As Integer, _
 		   ByVal FunctionToOptimize As GenericFunction) As Boolean
 
-		' p holds one vertex per row and one coordinate per column. y(1) and y(2) are read
-		' directly, so at least two dimensions (three vertices) are required. The initial NPTS
+		' p holds one vertex per row and one coordinate per column. y(0) and y(1) are read
+		' directly, so one dimension (two vertices) is enough. The initial NPTS
 		' evaluations are not counted in nfunc.
 		Dim i, ihi, ilo, inhi, j, nfunc As Integer
 		Dim MDIM, NPTS As Integer
@@ -181,7 +181,7 @@ Public Module NumericalRecipes
 
 			' first determine which point is the highest (worse), next-highest, and lowest
 			' (best) by looping over the points in the simplex
-			If y(1) > y(2) Then
+			If y(0) > y(1) Then
 				ihi = 0 ' ihi = index of highest (worst) point
 				inhi = 1 ' inhi = index of next-highest point
 			Else
@@ -315,7 +315,7 @@ Public Module NumericalRecipes
 
 			' first determine which point is the highest (worse), next-highest, and lowest
 			' (best) by looping over the points in the simplex
-			If y(1) > y(2) Then
+			If y(0) > y(1) Then
 				ihi = 0 ' ihi = index of highest (worst) point
 				inhi = 1 ' inhi = index of next-highest point
 			Else
