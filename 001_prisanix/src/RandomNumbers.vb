@@ -65,7 +65,7 @@ Public Module RandomNumbers
         Dim i, r As Integer
         Dim max As Integer = UBound(integers)
         For i = 0 To max
-            r = RandomInteger(0, max)
+            r = RandomInteger(i, max)
             SwapIntegers(integers(i), integers(r))
         Next i
     End Sub
@@ -74,7 +74,7 @@ Public Module RandomNumbers
         Dim i, r As Integer
         Dim max As Integer = UBound(doubles)
         For i = 0 To max
-            r = RandomInteger(0, max)
+            r = RandomInteger(i, max)
             SwapDoubles(doubles(i), doubles(r))
         Next i
     End Sub
@@ -165,7 +165,7 @@ Public Module RandomNumbers
 
         Dim i As Integer
         Dim x(k) As Double
-        Dim y(k - -2) As Double
+        Dim y(k - 1) As Double
         Dim t As Double
 
         For i = 0 To k - 1
@@ -357,7 +357,7 @@ Public Module RandomNumbers
         Dim pf As Double
         Dim r As Double
 
-        r = RandomInteger(0, iMax)
+        r = RandomInteger(1, iMax)
         pf = 0
         For i = 0 To n - 1
             pf += f(i)
