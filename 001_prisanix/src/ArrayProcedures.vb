@@ -135,9 +135,9 @@ Public Module ArrayProcedures
         Dim i As Integer
         Dim n As Integer
         Dim TempString As String
-        ' The prefix length is measured before StringToFind is cleaned.
-        n = StringToFind.Length
+        ' The prefix length is measured after StringToFind is cleaned.
         StringToFind = Strings_StringWithoutJunk(StringToFind, "SPACE", "TAB", "", "", "", "")
+        n = StringToFind.Length
         If StringToFind = "" Then Return -1
         For i = 0 To StringArray.Length - 1
             TempString = Strings_StringWithoutJunk(StringArray(i), "SPACE", "TAB", "", "", "", "")
@@ -176,7 +176,7 @@ Public Module ArrayProcedures
         Dim n As Integer
         Dim i As Integer
         n = Len(StringToFind)
-        For i = 1 To UBound(StringArray)
+        For i = 0 To UBound(StringArray)
             If Left(StringArray(i), n) = StringToFind Then Return StringArray(i)
         Next
         Return -1
