@@ -82,6 +82,16 @@ Public Class NumericsTests
         Assert.Equal(3.0, p2(0, 0), 4)
     End Sub
 
+    <Fact>
+    Public Sub DownhillSimplexPerturbsATiedTrialPointSlightly()
+        RandomNumbers.objRandom = New Random(1)
+        Dim f As NumericalRecipes.GenericFunction = Function(x) (x(0) + 50) ^ 2 + 2 * (x(1) - 30) ^ 2 + 1
+        Dim p(,) As Double = {{0, 0}, {1, 0}, {0, 1}}
+        Assert.True(DownhillSimplex(p, 0.000001, 10000, f))
+        Assert.Equal(-50.0, p(0, 0), 2)
+        Assert.Equal(30.0, p(0, 1), 2)
+    End Sub
+
 #End Region
 
 #Region "MathFunctions"

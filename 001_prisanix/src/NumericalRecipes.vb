@@ -418,7 +418,7 @@ Public Module NumericalRecipes
 		For i_index = 0 To ndim
 			For j_index = 0 To ndim - 1
 				If ptry(j_index) = p(i_index, j_index) Then
-					ptry(j_index) = ptry(j_index) * ((0.5 - RandomNumbers.RandomDouble()) * 0.00000001)
+					ptry(j_index) = ptry(j_index) * (1 + (0.5 - RandomNumbers.RandomDouble()) * 0.00000001)
 				End If
 			Next
 		Next
