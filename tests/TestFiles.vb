@@ -1,3 +1,6 @@
+' Tests share RandomNumbers.objRandom and the open-forms list, so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Helpers shared by the tests: temporary input files, and running code that may show a
 ''' MessageBox, which blocks a headless run until it is closed.
