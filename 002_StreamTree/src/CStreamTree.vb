@@ -1319,7 +1319,8 @@ Public Class CStreamTree
                     For ii = 0 To mpts - 1
                         If ii <> ilo Then
                             For jj = 0 To ndim - 1
-                                p(ii, jj) = psum(jj) * 0.5 * (p(ii, jj) + p(ilo, jj))
+                                psum(jj) = 0.5 * (p(ii, jj) + p(ilo, jj))
+                                p(ii, jj) = psum(jj)
                             Next
                             y(ii) = SumSquares_NetworkDistance(Me.NComparisons,
                                                                Me.NBranches,
@@ -1329,7 +1330,7 @@ Public Class CStreamTree
                         End If
                     Next
                     nfunk = nfunk + ndim
-                    NumericalRecipes.GET_PSUM(p, ndim, mpts)
+                    psum = NumericalRecipes.GET_PSUM(p, ndim, mpts)
                 End If
             Else
                 nfunk = nfunk - 1
