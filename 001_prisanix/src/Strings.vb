@@ -972,9 +972,9 @@ Public Module Strings
 
         Dim LastBackslash As Integer
 
-        ' With no backslash the result is Nothing; forward slashes are not treated as separators.
-        If strPath.IndexOf("\") > -1 Then
-            LastBackslash = strPath.LastIndexOfAny("\")
+        ' With no backslash or forward slash the result is Nothing.
+        If strPath.IndexOfAny("\/") > -1 Then
+            LastBackslash = strPath.LastIndexOfAny("\/")
             ' "C:\dir\file.txt" has its last backslash at 6, so Right takes 15 - 6 - 1 = 8
             ' characters, "file.txt". A path ending in a backslash gives "".
             Strings_FileNameFromPath = Right(strPath, strPath.Length - LastBackslash - 1)

@@ -291,12 +291,12 @@ Public Class frmStreamTree
     End Sub
 
     Private Function OpenStreamTreeFile() As Boolean
-        ' The previous model is replaced before the dialog is shown.
-        mStreamTree = New CStreamTree
+        ' The previous model is replaced only once a file name was given.
         Dim fn As String = Files_GetFileNameToOpen("StreamTree |*.txt", "Name of file to open")
         If fn = "" Then
             Exit Function
         End If
+        mStreamTree = New CStreamTree
         Me.Refresh()
         If mStreamTree.OpenDataFile_BranchListFormat(fn) Then
             rtbInput.Text = mStreamTree.NetworkToString()
