@@ -144,9 +144,9 @@ Partial Public Class CGENEPOPGenotypes
         Dim strRight As String
 
         ' find the first line that starts with POP
-        For s = 0 To intNLines - 1
-            ' intFirstPopLine stays 0 when no POP line exists, which is the same value as POP on
-            ' the title line. Both cases are rejected together below.
+        For s = 1 To intNLines - 1
+            ' The title (line 0) is free text and is skipped. intFirstPopLine stays 0 when no POP
+            ' line exists, and that case is rejected below.
             If UCase(Left(strLines(s), 3)) = "POP" Then
                 intFirstPopLine = s
                 Exit For
