@@ -92,21 +92,20 @@ Public MustInherit Class CGenotypeData
         Get
             Dim i As Integer, MaxNChar As Integer
 
-            ' This reads the mLocusIDs field directly, not the LocusIDs property, so the names
-            ' must already be present. For example, Locus1 and Locus10 both become 7 characters
-            ' wide.
+            ' This reads the LocusIDs property, so default names are made when none were set.
+            ' For example, Locus1 and Locus10 both become 7 characters wide.
             If mLocusIDsPadded Is Nothing Then
                 ReDim mLocusIDsPadded(mNLoci - 1)
 
                 'Find max number of characters
                 For i = 0 To mNLoci - 1
-                    If Len(mLocusIDs(i)) > MaxNChar Then _
-                        MaxNChar = Len(mLocusIDs(i))
+                    If Len(LocusIDs(i)) > MaxNChar Then _
+                        MaxNChar = Len(LocusIDs(i))
                 Next i
 
                 'Pad
                 For i = 0 To mNLoci - 1
-                    mLocusIDsPadded(i) = mLocusIDs(i).PadRight(MaxNChar)
+                    mLocusIDsPadded(i) = LocusIDs(i).PadRight(MaxNChar)
                 Next i
             End If
             LocusIDsPadded = mLocusIDsPadded
