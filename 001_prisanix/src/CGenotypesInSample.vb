@@ -44,8 +44,8 @@ Partial Public Class CGenotypesInSample
     End Property
 
     ''' <summary>
-    ''' Returns, per locus, the fraction of randomizations whose U exceeds the observed U. Ties do
-    ''' not count because the test is strictly greater. Alleles from all individuals are pooled two
+    ''' Returns, per locus, the fraction of randomizations whose U equals or exceeds the observed U,
+    ''' so ties count as extreme. Alleles from all individuals are pooled two
     ''' per individual so that reordering them redraws genotypes but keeps every allele count, which
     ''' leaves AlleleFrequencies, and so UStat's weights, the same in every randomization.
     ''' </summary>
@@ -66,11 +66,11 @@ Partial Public Class CGenotypesInSample
             For n = 1 To NRandomizations
                 RandomizeArray(Genotypes)
                 U_Random = UStat(i, Genotypes)
-                If U_Random > U_Original Then
+                If U_Random >= U_Original Then
                     Output(i) += 1
                 End If
             Next
-            ' Example: 37 of 1000 randomizations above the observed U gives 0.037.
+            ' Example: 37 of 1000 randomizations at or above the observed U gives 0.037.
             Output(i) = Output(i) / NRandomizations
         Next
         Return Output
@@ -700,7 +700,7 @@ Loc2:
     Public Function ReadGENEPOPFile(Optional ByVal strPath As String = "") As Boolean
         Dim GENEPOP As New CGENEPOPGenotypes
 
-        GENEPOP.ReadGENEPOPFile(strPath)
+        If GENEPOP.ReadGENEPOPFile(strPath) = False Then Return False
 
         If GENEPOP.NPops <> 1 Then
             MessageBox.Show("This data set appears to have more than one population in it. Only the first population will be read.", "", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -753,6 +753,7 @@ Loc2:
 
         Dim i, N, Ind, locus As Integer
 
+        ClearData()
         With Me
 
             mNInds = GENEPOP.NIndsPerPop(PopToRead)
@@ -1194,10 +1195,6 @@ Loc2:
         Dim f As Double
         Dim str As New System.Text.StringBuilder
 
-        Dim intLengthY As Integer
-
-        intLengthY = MaxL_AlleleIDs
-
         For i = 0 To NLoci - 1
             str.Append(LocusIDs(i) & vbCrLf)
             For A = 0 To NAlleles(i) - 1
@@ -1399,6 +1396,7 @@ Loc2:
         Genotypes = Nothing
         mNAlleles = Nothing
         mSampleSizes = Nothing
+        mGenotypeCounts = Nothing
 
     End Sub
 
