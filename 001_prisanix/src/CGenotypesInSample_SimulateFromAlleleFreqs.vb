@@ -194,6 +194,8 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqs
         ' renumbered.
         ReDim mAlleleCounts(mNLoci - 1, mMaxNAlleles - 1)
         ReDim mAlleleFrequencies(mNLoci - 1, mMaxNAlleles - 1)
+        ReDim mSampleSizes(mNLoci - 1)
+        ReDim mAlleleIDs(mNLoci - 1, mMaxNAlleles - 1)
         For j = 0 To mNLoci - 1
             For i = 0 To mNInds - 1
                 a = mGenotypes(i, j, 0)
@@ -203,9 +205,11 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqs
             Next i
         Next j
         For j = 0 To mNLoci - 1
+            mSampleSizes(j) = 2 * mNInds
             ' Columns from mNAlleles(j) to mMaxNAlleles-1 stay 0.
             For index = 0 To mNAlleles(j) - 1
                 mAlleleFrequencies(j, index) = mAlleleCounts(j, index) / (2 * mNInds)
+                mAlleleIDs(j, index) = "A" & CStr(index + 1)
             Next index
         Next j
 
