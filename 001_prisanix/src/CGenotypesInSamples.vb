@@ -157,13 +157,13 @@ Public Class CGenotypesInSamples
         Get
             Dim i, j As Integer
 
-            ' A zero length means not yet computed. mIndIDs is read directly, so IndIDs must have
-            ' been read first or this fails on Nothing.
+            ' A zero length means not yet computed. IDs are read through IndIDs, so default IDs
+            ' count too.
             If mMaxL_IndIDs = 0 Then
                 For i = 0 To Me.mNPops - 1
                     For j = 0 To Me.mNIndsPerPop(i) - 1
-                        If Me.mIndIDs(i, j).Length() > Me.mMaxL_IndIDs Then
-                            Me.mMaxL_IndIDs = mIndIDs(i, j).Length()
+                        If Me.IndIDs(i, j).Length() > Me.mMaxL_IndIDs Then
+                            Me.mMaxL_IndIDs = IndIDs(i, j).Length()
                         End If
                     Next j
                 Next i
@@ -193,8 +193,8 @@ Public Class CGenotypesInSamples
         Dim intAllele1, intAllele2 As Integer
         Dim i, j, k As Integer
 
-        ' Stops with an error when no genotypes are loaded. mIndIDs is read directly below, so it
-        ' must be filled as well.
+        ' Stops with an error when no genotypes are loaded. IDs are read through IndIDs, so
+        ' default IDs are used when none were loaded.
         If Me.Genotypes Is Nothing Then
             Err.Raise(9999)
         End If
@@ -202,7 +202,7 @@ Public Class CGenotypesInSamples
         For j = 0 To mNPops - 1
             strOut.Append(PopIDs(j) & ControlChars.CrLf)
             For i = 0 To mNIndsPerPop(j) - 1
-                strOut.Append(mIndIDs(j, i).PadRight(Me.MaxL_IndIDs()) & ControlChars.Tab)
+                strOut.Append(IndIDs(j, i).PadRight(Me.MaxL_IndIDs()) & ControlChars.Tab)
                 For k = 0 To mNLoci - 1
                     intAllele1 = mGenotypes(j, i, k, 0)
                     intAllele2 = mGenotypes(j, i, k, 1)
@@ -286,11 +286,11 @@ Public Class CGenotypesInSamples
     Public ReadOnly Property PopIDsMaxLength() As Integer
         Get
             Dim i As Integer
-            ' This shares the cache with MaxL_PopIDs but reads mPopIDs directly, so PopIDs must
-            ' have been read first when no IDs were loaded.
+            ' This shares the cache with MaxL_PopIDs and reads through PopIDs, so default names
+            ' count when no IDs were loaded.
             If mMaxL_PopIDs < 1 Then
                 For i = 0 To mNPops - 1
-                    If mPopIDs(i).Length > mMaxL_PopIDs Then mMaxL_PopIDs = mPopIDs(i).Length
+                    If PopIDs(i).Length > mMaxL_PopIDs Then mMaxL_PopIDs = PopIDs(i).Length
                 Next
             End If
             PopIDsMaxLength = mMaxL_PopIDs
@@ -574,7 +574,7 @@ Public Class CGenotypesInSamples
 
         objAfrica = New CGenotypesInSamples
         With objIsoHist
-            .MakeIsoHist_PerfectBifurcatingTree(2, Ne, mmNLoci, 2 * NBottleneck + 2 * NIndsperSample, "SSM", u, New Integer() {200})
+            .MakeIsoHist_PerfectBifurcatingTree(2, Ne, mmNLoci, 2 * NBottleneck + 2 * NIndsperSample, "SSM", u, New Integer() {t})
         End With
         objAfrica.SimulateCoalescentData_Isolation(objIsoHist)
         ' Writes the first simulation to the desktop log and blocks on a message box until it is
@@ -954,7 +954,7 @@ Public Class CGenotypesInSamples
     End Function
     ''' <summary>
     ''' Lists IDs in the same population-then-individual order as the D_AllelesShared rows, so it
-    ''' can label that matrix. mIndIDs must already be filled.
+    ''' can label that matrix. Default IDs are used when none were loaded.
     ''' </summary>
     Public Function IndIDsList() As String()
         Dim i, j, k As Integer
@@ -964,7 +964,7 @@ Public Class CGenotypesInSamples
         For i = 0 To NPops - 1
             For j = 0 To NIndsPerPop(i) - 1
                 k += 1
-                strList(k - 1) = mIndIDs(i, j)
+                strList(k - 1) = IndIDs(i, j)
             Next
         Next
         IndIDsList = strList
@@ -1007,9 +1007,9 @@ Public Class CGenotypesInSamples
                 If (dblTotalHomoz1 * dblTotalHomoz2) > 0.0# Then
                     dblDs(i, j) = -Math.Log(dblTotalXHomoz / Math.Sqrt(dblTotalHomoz2 * dblTotalHomoz1))
                 Else
-                    ' Both checks run in order, so when both homozygosities are 0 the 9999 value
-                    ' wins. A negative product that is not exactly zero leaves the cell at 0.
-                    If dblTotalHomoz1 = 0.0# Then dblDs(i, j) = 0.0#
+                    ' Either homozygosity of 0 gives 9999. A negative product that is not exactly
+                    ' zero leaves the cell at 0.
+                    If dblTotalHomoz1 = 0.0# Then dblDs(i, j) = 9999
                     If dblTotalHomoz2 = 0.0# Then dblDs(i, j) = 9999 '----missing 
                 End If
                 dblDs(j, i) = dblDs(i, j)
@@ -1058,19 +1058,19 @@ Public Class CGenotypesInSamples
                         intAllele1 = mAlleleCounts(i, k, l)
                         intAllele2 = mAlleleCounts(j, k, l)
                         ' Only alleles present in both populations enter the sum, and
-                        ' intNLocusCount is incremented once per such allele. For example, loci
-                        ' with 3 and 2 shared alleles divide the total by 5.
+                        ' intNLocusCount is incremented once per locus. For example, loci with 3
+                        ' and 2 shared alleles divide the total by 2.
                         If intAllele1 * intAllele2 > 0 Then
                             dblTotalAF += mAlleleFrequencies(i, k, l) * mAlleleFrequencies(j, k, l)
-                            intNLocusCount += 1
                         End If
                     Next
+                    intNLocusCount += 1
                     ' A NaN product sum shows a blocking message naming the pair and locus, then
                     ' the NaN is still added to the total.
                     If Double.IsNaN(dblTotalAF) = True Then MsgBox("Pop1 = " & Me.PopIDs(i) & ControlChars.CrLf & "Pop2 = " & Me.PopIDs(j) & ControlChars.CrLf & "Locus: " & LocusIDs(k))
                     dblJxy(i, j) += dblTotalAF
                 Next
-                ' A pair with no shared alleles divides 0 by 0 and gives NaN.
+                ' A pair with no shared alleles gives 0.
                 dblJxy(i, j) /= intNLocusCount
                 dblJxy(j, i) = dblJxy(i, j)
                 ' Only off-diagonal cells are converted to 1 - J; the diagonal stays 0 whether or
@@ -1086,13 +1086,14 @@ Public Class CGenotypesInSamples
     'Local individuals based assignment based on likelihoods to pop
     Public Function PIndFromPops() As Double(,)
         Dim i, j, k, l, intNLocusCount, intAllele1, intAllele2, intSampleSizeLocus, intNAlleles, Count1, Count2 As Integer
-        Dim dblLikelihood As Double
+        Dim dblLikelihood, dblLogLInd As Double
         Dim dblL(,) As Double
         ReDim dblL(NPops - 1, NPops - 1)
         For i = 0 To NPops - 1
             For j = 0 To NIndsPerPop(i) - 1
                 For k = 0 To NPops - 1
                     intNLocusCount = 0
+                    dblLogLInd = 0
                     For l = 0 To NLoci - 1
                         intAllele1 = Genotypes(i, j, l, 0)
                         intAllele2 = Genotypes(i, j, l, 1)
@@ -1125,10 +1126,10 @@ Public Class CGenotypesInSamples
                                 ' 3.25 x 2.25/132 = 0.111.
                                 dblLikelihood = 2.0# * (Count1 + 1.0# / intNAlleles) * (Count2 + 1.0# / intNAlleles) / ((intSampleSizeLocus + 1) * (intSampleSizeLocus + 2))
                             End If
-                            dblL(i, k) += Math.Log(dblLikelihood)
+                            dblLogLInd += Math.Log(dblLikelihood)
                         End If
                     Next
-                    dblL(i, k) /= intNLocusCount
+                    dblL(i, k) += dblLogLInd / intNLocusCount
                 Next
             Next
         Next
@@ -1651,7 +1652,7 @@ Public Class CGenotypesInSamples
     Public Function HWTestPValuesRoussetRaymond(ByVal NRandomizations As Integer) As Double(,)
         'Monte Carlo test for heterozygote deficiency using the U statistic of Rousset & Raymond (1995).
         'For each pop and locus, the alleles are randomly permuted NRandomizations times and the
-        'proportion of permutations whose U value exceeds the observed U is returned as a p-value.
+        'proportion of permutations whose U value equals or exceeds the observed U is returned as a p-value.
         'A small p-value indicates a deficiency of heterozygotes, which often will be a result of a null allele at the locus.
         Dim i, j, k As Integer
         Dim intAllele1, intAllele2 As Integer
@@ -1695,9 +1696,9 @@ Public Class CGenotypesInSamples
                             dblUTemp += 1.0# / mAlleleFrequencies(j, k, intAllele1)
                         End If
                     Next i
-                    ' Only strictly larger permuted U values count; ties add nothing to the
-                    ' p-value.
-                    If dblUTemp > dblU Then dblPvalue(j, k) += 1.0#
+                    ' Permuted U values equal to or larger than the observed U count, ties
+                    ' included.
+                    If dblUTemp >= dblU Then dblPvalue(j, k) += 1.0#
                 Next m
                 ' With NRandomizations = 0 this is 0/0 and the p-value is NaN.
                 dblPvalue(j, k) /= NRandomizations
