@@ -1,8 +1,6 @@
 ''' <summary>
 ''' GENEPOP data and genotype statistics (issue 4). T1 is the issue's t1.gen; its hand values are
-''' in the issue. All classes here share one collection and so run one at a time: the generator
-''' RandomNumbers.objRandom is global, and message boxes shown from two test threads at once
-''' hung the run under Mono.
+''' in the issue.
 ''' </summary>
 Public Module GenotypeTestFiles
 
@@ -39,7 +37,6 @@ Public Module GenotypeTestFiles
 
 End Module
 
-<Collection("RandomNumbers")>
 Public Class CGENEPOPGenotypesTests
 
     <Fact>
@@ -86,7 +83,6 @@ Public Class CGENEPOPGenotypesTests
 
 End Class
 
-<Collection("RandomNumbers")>
 Public Class CGenotypeDataTests
 
     <Fact>
@@ -104,7 +100,6 @@ Public Class CGenotypeDataTests
 
 End Class
 
-<Collection("RandomNumbers")>
 Public Class CGenotypesInSamplesTests
 
     <Fact>
@@ -260,7 +255,6 @@ Public Class CGenotypesInSamplesTests
 
 End Class
 
-<Collection("RandomNumbers")>
 Public Class CGenotypesInSampleTests
 
     <Fact>
@@ -353,7 +347,6 @@ Public Class CGenotypesInSampleTests
 
 End Class
 
-<Collection("RandomNumbers")>
 Public Class CGenotypesInSample_SimulateFromAlleleFreqsTests
 
     <Fact>
@@ -385,7 +378,6 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqsTests
 
 End Class
 
-<Collection("RandomNumbers")>
 Public Class NullAlleleTests
 
     <Fact>
