@@ -97,6 +97,9 @@ Public Class AlleleCountsTests
         d.AllelicRichnessSamples_Simulate(3, na, nu)
         Assert.InRange(na(0, 0), 1.5333 - 0.05, 1.5333 + 0.05)
         Assert.Equal(1.0, na(1, 0), 6)
+        ' Allele 0 is found only in A, so NuPop(A) = P(it is drawn) = 0.5333; B has none private.
+        Assert.InRange(nu(0, 0), 0.5333 - 0.05, 0.5333 + 0.05)
+        Assert.Equal(0.0, nu(1, 0), 6)
     End Sub
 
     <Fact>
@@ -186,17 +189,6 @@ Public Class AlleleCountsTests
         Assert.Equal(1.0, na(1, 0), 4)
         Assert.Equal(1.8333, nu(0, 0), 4)
         Assert.Equal(1.0, nu(1, 0), 4)
-    End Sub
-
-    <Fact>
-    Public Sub Fault_SimulatedRichnessFillsPrivateAlleles()
-        ' Allele 0 is found only in A, so NuPop(A) = P(it is drawn) = 0.5333; B has none private.
-        RandomNumbers.objRandom = New Random(8)
-        Dim d As AlleleCountsInSamples = Spam(RichnessFile)
-        Dim na(,) As Double = Nothing, nu(,) As Double = Nothing
-        d.AllelicRichnessSamples_Simulate(3, na, nu)
-        Assert.InRange(nu(0, 0), 0.5333 - 0.05, 0.5333 + 0.05)
-        Assert.Equal(0.0, nu(1, 0), 6)
     End Sub
 
     <Fact>
