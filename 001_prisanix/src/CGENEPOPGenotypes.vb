@@ -114,6 +114,9 @@ Partial Public Class CGENEPOPGenotypes
         ' Blank lines are removed first, so every line position below refers to the compacted
         ' array.
         Files_RemoveBlankLinesFromArray(strLines)
+        ' A second read on this instance starts from empty counts, maxima and cached texts.
+        mNPops = 0 : mNLoci = 0 : mMaxNIndsPerPop = 0 : mMaxNAlleles = 0
+        mPopIDsPadded = Nothing : mIndIDsPadded = Nothing : mLocusIDsPadded = Nothing : mstrAlleleCountsToString = Nothing
 
         Dim o As Int32
         Dim p As Int32
@@ -268,86 +271,92 @@ Partial Public Class CGENEPOPGenotypes
                 End If
                 mIndIDs(v, o) = strIndID
 
-                For t = 0 To mNLoci - 1
-                    Strings_GetNextString(strLine, strGenotype, "SPACE", "TAB", "", "", "", "")
-                    ' The "a/b" form gives each allele as an integer, and "?" marks a missing
-                    ' allele, stored as 0.
-                    If strGenotype.Contains("/") Then
-                        intSlash = strGenotype.IndexOf("/")
-                        strFirst = Left(strGenotype, intSlash)
-                        strSecond = Right(strGenotype, strGenotype.Length - intSlash - 1)
-                        If strFirst = "?" Then
-                            intAllele1 = 0
-                            intAllele2 = 0
+                Try
+                    For t = 0 To mNLoci - 1
+                        Strings_GetNextString(strLine, strGenotype, "SPACE", "TAB", "", "", "", "")
+                        ' The "a/b" form gives each allele as an integer, and "?" marks a missing
+                        ' allele, stored as 0.
+                        If strGenotype.Contains("/") Then
+                            intSlash = strGenotype.IndexOf("/")
+                            strFirst = Left(strGenotype, intSlash)
+                            strSecond = Right(strGenotype, strGenotype.Length - intSlash - 1)
+                            If strFirst = "?" Then
+                                intAllele1 = 0
+                                intAllele2 = 0
+                            Else
+                                intAllele1 = CInt(strFirst)
+                            End If
+                            If strSecond = "?" Then
+                                intAllele2 = 0
+                                intAllele1 = 0
+                            Else
+                                intAllele2 = CInt(strSecond)
+                            End If
                         Else
-                            intAllele1 = CInt(strFirst)
+                            ' Without a slash, the genotype length selects the format. Two characters
+                            ' give one digit or nucleotide per allele, with A, C, G and T mapped to 1
+                            ' to 4. Four characters give two digits per allele, so "0102" gives 1 and
+                            ' 2. Six characters give three digits per allele, so "105110" gives 105
+                            ' and 110.
+                            Select Case Len(strGenotype)
+                                Case 2
+                                    strLeft = Left(strGenotype, 1)
+                                    strRight = Right(strGenotype, 1)
+                                    If strLeft.ToUpper = "A" Then strLeft = "1"
+                                    If strLeft.ToUpper = "C" Then strLeft = "2"
+                                    If strLeft.ToUpper = "G" Then strLeft = "3"
+                                    If strLeft.ToUpper = "T" Then strLeft = "4"
+                                    If strRight.ToUpper = "A" Then strRight = "1"
+                                    If strRight.ToUpper = "C" Then strRight = "2"
+                                    If strRight.ToUpper = "G" Then strRight = "3"
+                                    If strRight.ToUpper = "T" Then strRight = "4"
+                                    If strLeft = "?" Then
+                                        intAllele1 = 0
+                                        intAllele2 = 0
+                                    Else
+                                        intAllele1 = CInt(strLeft)
+                                    End If
+                                    If strRight = "?" Then
+                                        intAllele1 = 0
+                                        intAllele2 = 0
+                                    Else
+                                        intAllele2 = CInt(strRight)
+                                    End If
+                                Case 4
+                                    intAllele1 = CInt(Left(strGenotype, 2))
+                                    intAllele2 = CInt(Right(strGenotype, 2))
+                                Case 6
+                                    intAllele1 = CInt(Left(strGenotype, 3))
+                                    intAllele2 = CInt(Right(strGenotype, 3))
+                                Case Else
+                                    MessageBox.Show("Problem reading genotype at line " & CStr(s + 1) & ControlChars.CrLf & ControlChars.CrLf & "IndID = " & mIndIDs(v, o) & ControlChars.CrLf & "Locus = " & mLocusIDs(t) & ControlChars.CrLf & "Genotype = " & strGenotype, "Subroutine: OpenGENEPOPFile", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                                    Return False
+                            End Select
                         End If
-                        If strSecond = "?" Then
-                            intAllele2 = 0
-                            intAllele1 = 0
-                        Else
-                            intAllele2 = CInt(strSecond)
-                        End If
-                    Else
-                        ' Without a slash, the genotype length selects the format. Two characters
-                        ' give one digit or nucleotide per allele, with A, C, G and T mapped to 1
-                        ' to 4. Four characters give two digits per allele, so "0102" gives 1 and
-                        ' 2. Six characters give three digits per allele, so "105110" gives 105
-                        ' and 110.
-                        Select Case Len(strGenotype)
-                            Case 2
-                                strLeft = Left(strGenotype, 1)
-                                strRight = Right(strGenotype, 1)
-                                If strLeft.ToUpper = "A" Then strLeft = "1"
-                                If strLeft.ToUpper = "C" Then strLeft = "2"
-                                If strLeft.ToUpper = "G" Then strLeft = "3"
-                                If strLeft.ToUpper = "T" Then strLeft = "4"
-                                If strRight.ToUpper = "A" Then strRight = "1"
-                                If strRight.ToUpper = "C" Then strRight = "2"
-                                If strRight.ToUpper = "G" Then strRight = "3"
-                                If strRight.ToUpper = "T" Then strRight = "4"
-                                If strLeft = "?" Then
-                                    intAllele1 = 0
-                                    intAllele2 = 0
-                                Else
-                                    intAllele1 = CInt(strLeft)
-                                End If
-                                If strRight = "?" Then
-                                    intAllele1 = 0
-                                    intAllele2 = 0
-                                Else
-                                    intAllele2 = CInt(strRight)
-                                End If
-                            Case 4
-                                intAllele1 = CInt(Left(strGenotype, 2))
-                                intAllele2 = CInt(Right(strGenotype, 2))
-                            Case 6
-                                intAllele1 = CInt(Left(strGenotype, 3))
-                                intAllele2 = CInt(Right(strGenotype, 3))
-                            Case Else
-                                MessageBox.Show("Problem reading genotype at line " & CStr(s + 1) & ControlChars.CrLf & ControlChars.CrLf & "IndID = " & mIndIDs(v, o) & ControlChars.CrLf & "Locus = " & mLocusIDs(t) & ControlChars.CrLf & "Genotype = " & strGenotype, "Subroutine: OpenGENEPOPFile", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-                                Return False
-                        End Select
-                    End If
 
-                    ' Each code is added to the locus list the first time it appears, in order of
-                    ' appearance. mMaxNAlleles tracks the largest list so the later arrays can be
-                    ' sized.
-                    If intAllele1 > 0 AndAlso Not blnAlleleSeen(t, intAllele1) Then
-                        mNAlleles(t) = mNAlleles(t) + 1
-                        If mNAlleles(t) > mMaxNAlleles Then mMaxNAlleles = mNAlleles(t)
-                        blnAlleleSeen(t, intAllele1) = True
-                        mAlleleIDs(t, mNAlleles(t) - 1) = intAllele1
-                    End If
-                    If intAllele2 > 0 AndAlso Not blnAlleleSeen(t, intAllele2) Then
-                        mNAlleles(t) = mNAlleles(t) + 1
-                        If mNAlleles(t) > mMaxNAlleles Then mMaxNAlleles = mNAlleles(t)
-                        blnAlleleSeen(t, intAllele2) = True
-                        mAlleleIDs(t, mNAlleles(t) - 1) = intAllele2
-                    End If
-                    mGenotypes(v, o, t, 0) = intAllele1
-                    mGenotypes(v, o, t, 1) = intAllele2
-                Next t
+                        ' Each code is added to the locus list the first time it appears, in order of
+                        ' appearance. mMaxNAlleles tracks the largest list so the later arrays can be
+                        ' sized.
+                        If intAllele1 > 0 AndAlso Not blnAlleleSeen(t, intAllele1) Then
+                            mNAlleles(t) = mNAlleles(t) + 1
+                            If mNAlleles(t) > mMaxNAlleles Then mMaxNAlleles = mNAlleles(t)
+                            blnAlleleSeen(t, intAllele1) = True
+                            mAlleleIDs(t, mNAlleles(t) - 1) = intAllele1
+                        End If
+                        If intAllele2 > 0 AndAlso Not blnAlleleSeen(t, intAllele2) Then
+                            mNAlleles(t) = mNAlleles(t) + 1
+                            If mNAlleles(t) > mMaxNAlleles Then mMaxNAlleles = mNAlleles(t)
+                            blnAlleleSeen(t, intAllele2) = True
+                            mAlleleIDs(t, mNAlleles(t) - 1) = intAllele2
+                        End If
+                        mGenotypes(v, o, t, 0) = intAllele1
+                        mGenotypes(v, o, t, 1) = intAllele2
+                    Next t
+                Catch ex As Exception
+                    ' A code that is not a number, or a slash code above 999, gets the same message.
+                    MessageBox.Show("Problem reading genotype at line " & CStr(s + 1) & ControlChars.CrLf & ControlChars.CrLf & "IndID = " & mIndIDs(v, o) & ControlChars.CrLf & "Locus = " & mLocusIDs(t) & ControlChars.CrLf & "Genotype = " & strGenotype, "Subroutine: OpenGENEPOPFile", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                    Return False
+                End Try
             Next o
         Next v
 
@@ -416,7 +425,7 @@ Partial Public Class CGENEPOPGenotypes
     ''' <summary>
     ''' Builds a table for each locus, with population names padded to the longest name plus 4 and
     ''' counts right-aligned in 6-character columns. The text is cached after the first call and
-    ''' never rebuilt for this instance.
+    ''' rebuilt only after another file is read.
     ''' </summary>
     Public Function AlleleCountsToString() As String
         Dim a As Int32
