@@ -172,7 +172,7 @@ Public Class CGenotypesCoalescent
                 'Assign tips to individuals
                 myn = 0
                 For myk = 0 To mNPops - 1
-                    For i = 0 To (MigHist.NGenesPerSample(myk) / 2 - 1)
+                    For i = 0 To mNIndsPerPop(myk) - 1
                         myj = GTr.GeneticIDs(myn)
                         mGenotypes(myk, i, r, 0) = myj
                         mAlleleCounts(myk, r, myj) += 1
@@ -182,6 +182,12 @@ Public Class CGenotypesCoalescent
                         mAlleleCounts(myk, r, myj) += 1
                         myn = myn + 1
                     Next i
+                    ' A gene copy left over by an odd count is in no genotype but is counted, so the
+                    ' next sample starts at its own tips.
+                    If MigHist.NGenesPerSample(myk) Mod 2 = 1 Then
+                        mAlleleCounts(myk, r, GTr.GeneticIDs(myn)) += 1
+                        myn = myn + 1
+                    End If
                 Next myk
                 GTr = Nothing
             Next r
@@ -250,7 +256,7 @@ Public Class CGenotypesCoalescent
                 'Assign tips to individuals
                 myn = 0
                 For myk = 0 To mNPops - 1
-                    For i = 0 To (IsoHist.SampleSizes(myk) / 2 - 1)
+                    For i = 0 To mNIndsPerPop(myk) - 1
                         myj = GTr.GeneticIDs(myn)
                         mGenotypes(myk, i, r, 0) = myj
                         mAlleleCounts(myk, r, myj) += 1
@@ -260,6 +266,12 @@ Public Class CGenotypesCoalescent
                         mAlleleCounts(myk, r, myj) += 1
                         myn = myn + 1
                     Next i
+                    ' A gene copy left over by an odd count is in no genotype but is counted, so the
+                    ' next sample starts at its own tips.
+                    If IsoHist.SampleSizes(myk) Mod 2 = 1 Then
+                        mAlleleCounts(myk, r, GTr.GeneticIDs(myn)) += 1
+                        myn = myn + 1
+                    End If
                 Next myk
                 GTr = Nothing
             Next r
