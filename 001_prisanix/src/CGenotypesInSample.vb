@@ -178,6 +178,7 @@ Partial Public Class CGenotypesInSample
         NFullSibs = FamilySize - 2 ' this many full sibs, then the rest random
         Dim NGenotypes As Integer = FamilySize * NFamilies
 
+        ClearData()
         ReDim Genotypes(NGenotypes - 1, Nl - 1, 1)
         ReDim AlleleFrequenciesParametric(Nl - 1, Na - 1)
 
@@ -271,6 +272,7 @@ Partial Public Class CGenotypesInSample
         Dim MaleID(NMales - 1) As Integer ' holds the ID for the male parent (0 to NMales-1).
         Dim MeanSibIBD, VarSibIBD As Double
 
+        ClearData()
         ReDim mRelatednessParametric(NOffspring - 1, NOffspring - 1)
 
         ReDim Genotypes(NOffspring - 1, Nl - 1, 1)
@@ -429,6 +431,7 @@ Partial Public Class CGenotypesInSample
         Dim Frequencies() As Double
         Dim a, a1, i1, n1, NFamilies As Integer
 
+        ClearData()
         ReDim mRelatednessParametric(NOffspring - 1, NOffspring - 1)
         ReDim Genotypes(NOffspring - 1, Nl - 1, 1)
         ReDim SampleIDs(NOffspring - 1)
@@ -701,6 +704,7 @@ Loc2:
         Dim GENEPOP As New CGENEPOPGenotypes
 
         If GENEPOP.ReadGENEPOPFile(strPath) = False Then Return False
+        ClearData()
 
         If GENEPOP.NPops <> 1 Then
             MessageBox.Show("This data set appears to have more than one population in it. Only the first population will be read.", "", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -1397,6 +1401,9 @@ Loc2:
         mNAlleles = Nothing
         mSampleSizes = Nothing
         mGenotypeCounts = Nothing
+        mAlleleIDs = Nothing
+        mLocusIDs = Nothing
+        mLocusIDsPadded = Nothing
 
     End Sub
 
