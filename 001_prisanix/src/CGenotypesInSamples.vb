@@ -385,7 +385,7 @@ Public Class CGenotypesInSamples
     Public ReadOnly Property NGenotypesPopLocus() As Integer(,)
         Get
             Dim i, j, k, intAllele1, intAllele2 As Integer
-            ' Computed once from mGenotypes and cached, and never cleared.
+            ' Computed once from mGenotypes and cached until another file is read.
             If mNGenotypesPopLocus Is Nothing Then
                 ReDim mNGenotypesPopLocus(mNPops - 1, mNLoci - 1)
                 For i = 0 To mNPops - 1
@@ -417,9 +417,13 @@ Public Class CGenotypesInSamples
             Exit Function
         End If
 
-        ' Fields are replaced, but values cached earlier, such as Hexp, DataMissing,
-        ' NGenotypesPopLocus and the ID lengths, are not reset and can still describe older data.
+        ' Fields are replaced, and values cached earlier, such as Hexp, DataMissing,
+        ' NGenotypesPopLocus and the ID lengths, are reset so they describe the new data.
         With Me
+            .mHexp = Nothing
+            .mDataMissing = Nothing
+            .mNGenotypesPopLocus = Nothing
+            .mMaxL_PopIDs = 0 : .mMaxL_LocusIDs = 0 : .mMaxL_IndIDs = 0 : .mMaxL_AlleleIDs = 0
             .mID = objGenotypes.ID
             .mFileName = strpath
             .mNLoci = objGenotypes.NLoci    'Number of Loci
@@ -690,7 +694,7 @@ Public Class CGenotypesInSamples
         Get
             Dim i, j, k As Integer
 
-            ' Computed once and cached. Reloading or recounting the data does not clear mHexp.
+            ' Computed once and cached. Reading a file clears mHexp; recounting the data does not.
             If mHexp Is Nothing Then
                 ReDim mHexp(mNPops - 1, mNLoci - 1)
                 For i = 0 To mNPops - 1
