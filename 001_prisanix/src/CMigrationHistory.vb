@@ -51,7 +51,8 @@ Public Class CMigrationHistory
                     ' For example, 5 pops with mmM = 0.2 gives 0.05 for each off-diagonal entry.
                     M(i, j) = mmM / (mmNPops - 1)
                 ElseIf j = i Then
-                    M(i, j) = (1 - mmM / (mmNPops - 1))
+                    ' The rest of the row stays at home, so each row sums to 1.
+                    M(i, j) = (1 - mmM)
                 End If
 
 
