@@ -481,6 +481,8 @@ Public Module Sorting
         ' ReDim without Preserve zeroes the mask before the new ones are written. Example N = 4, k
         ' = 2: (0,1,0,1) becomes (0,0,1,1).
         ReDim CList(N - 1)
+        ' After the last combination c holds -1s, and the mask stays all zero, its starting state.
+        If c(0) = -1 Then Exit Sub
         For i = 0 To k - 1
             j = c(i)
             CList(j) = 1

@@ -431,9 +431,9 @@ Public Module Strings
         Dim lng1, lng2 As Integer
 
         lng1 = strToSearch.IndexOf(str1)
-        ' The end marker is searched from one character after the start of str1. When str1 is
-        ' missing this searches from 0, and the check below discards the result.
-        lng2 = strToSearch.IndexOf(str2, lng1 + 1)
+        ' The end marker is searched after the whole of str1, so one inside str1 is not found.
+        ' When str1 is missing this searches from 0, and the check below discards the result.
+        lng2 = strToSearch.IndexOf(str2, If(lng1 = -1, 0, lng1 + Len(str1)))
 
         If lng1 = -1 Then Return ""
         If lng2 = -1 Then Return ""
