@@ -957,7 +957,7 @@ Public Class AlleleCountsInSamples
 
         intSampleEnd = strFile.Length - 1
         'Trim out blanks on all lines.
-        For lngLine = 0 To intSampleEnd - 1
+        For lngLine = 0 To intSampleEnd
             strFile(lngLine) = Trim(strFile(lngLine))
         Next lngLine
         'Check for Nexus first.
@@ -1094,7 +1094,9 @@ Public Class AlleleCountsInSamples
             .mMaxNAlleles = lngSampleSizesMax
             .mNAlleles = lngSampleSizes
             .mPath = strPath
-            ' SortAlleleIDs reads AlleleIDs, which fills IDs 1..n per locus if none are stored.
+            .mDataMissing = Nothing
+            ' SortAlleleIDs reads AlleleIDs, which fills IDs 1..n per locus, as none are stored.
+            .mAlleleIDs = Nothing
             .SortAlleleIDs()
         End With
         Return True
@@ -1122,6 +1124,7 @@ Public Class AlleleCountsInSamples
                 .mMaxNAlleles = objGEN.MaxNAlleles
                 .mSampleSizes = objGEN.SampleSizes
                 .mPath = strPath
+                .mDataMissing = Nothing
             End With
         End If
 
