@@ -142,6 +142,7 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqs
     Public Sub SimulateGenotypes(ByVal mmNLoci As Integer, ByVal mmNInds As Integer, ByVal mmNAlleles As Integer)
         Me.mNLoci = mmNLoci
         Me.mNInds = mmNInds
+        Me.mMaxNAlleles = 0
         Dim i, j, k, a, b As Integer
         Dim index As Integer
         Dim UsedAllele() As Boolean

@@ -8,6 +8,7 @@ Public Module FileProcedures
         If System.IO.File.Exists(strPath) Then
             Dim sr As New System.IO.StreamReader(strPath)
             strText = sr.ReadToEnd()
+            sr.Close()
             Return True
         Else
             MsgBox(strPath & " does not exist.")
@@ -102,7 +103,7 @@ Public Module FileProcedures
         sr = New System.IO.StreamReader(strFileName)
         Do
             ' Tabs, spaces, CR and LF are trimmed from both ends of each line.
-            FileArray(i) = sr.ReadLine.Trim(ControlChars.Tab, " ", ControlChars.Lf, ControlChars.Cr)
+            FileArray(i) = If(sr.ReadLine, "").Trim(ControlChars.Tab, " ", ControlChars.Lf, ControlChars.Cr)
             i += 1
         Loop While sr.Peek <> -1
         sr.Close()
@@ -125,8 +126,9 @@ Public Module FileProcedures
 
         sr = New System.IO.StreamReader(strPath)
         Do
-            ' Only tabs and spaces are trimmed here, unlike the dialog-based reader.
-            FileArray(i) = sr.ReadLine.Trim(ControlChars.Tab, " ")
+            ' Only tabs and spaces are trimmed here, unlike the dialog-based reader. An empty file
+            ' gives one empty line.
+            FileArray(i) = If(sr.ReadLine, "").Trim(ControlChars.Tab, " ")
             i += 1
         Loop While sr.Peek <> -1
         sr.Close()
