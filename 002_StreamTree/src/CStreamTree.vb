@@ -230,7 +230,7 @@ Public Class CStreamTree
         network(popD, popG, 4) = 1 : network(popD, popG, 5) = 1 : network(popD, popG, 8) = 1 : network(popD, popG, 9) = 1 'D to G = sections 5 6 9 10
         network(popD, popH, 4) = 1 : network(popD, popH, 5) = 1 : network(popD, popH, 8) = 1 : network(popD, popH, 10) = 1 : network(popD, popH, 11) = 1 'D to H = sections 5 6 9 11 12
         network(popD, popI, 4) = 1 : network(popD, popI, 5) = 1 : network(popD, popI, 8) = 1 : network(popD, popI, 10) = 1 : network(popD, popI, 11) = 1 : network(popD, popI, 12) = 1 'D to I = sections 5 6 9 11 12 13
-        network(popD, popJ, 4) = 1 : network(popD, popJ, 5) = 1 : network(popD, popJ, 8) = 1 : network(popD, popJ, 10) = 1 : network(popD, popJ, 13) = 1 : network(popD, popJ, 12) = 1 : network(popD, popJ, 13) = 1 'D to J = sections 5 6 9 11 13 14
+        network(popD, popJ, 4) = 1 : network(popD, popJ, 5) = 1 : network(popD, popJ, 8) = 1 : network(popD, popJ, 10) = 1 : network(popD, popJ, 13) = 1 'D to J = sections 5 6 9 11 14
 
         network(popE, popF, 7) = 1 'E to F = section 8
         network(popE, popG, 6) = 1 : network(popE, popG, 8) = 1 : network(popE, popG, 9) = 1 'E to G = sections 7 9 10
