@@ -181,6 +181,19 @@ Public Class AlleleCountsTests
     End Sub
 
     <Fact>
+    Public Sub Fault_ASecondFileReplacesIDsAndMissingData()
+        Dim gen As String = TempFile("t" & vbLf & "L1" & vbLf & "POP" & vbLf & "a, 0507" & vbLf & "POP" & vbLf & "b, 0505" & vbLf)
+        Dim d As New AlleleCountsInSamples
+        Assert.True(d.OpenGENEPOPFile(gen))
+        Assert.Equal(New Boolean(,) {{False}, {False}}, d.DataMissing)
+        Assert.True(d.OpenSPAMBaseline(TempFile("# A" & vbLf & "L1 3 4" & vbLf & "# B" & vbLf & "L1 0 0")))
+        Assert.Equal(New Integer(,) {{1, 2}}, d.AlleleIDs)
+        Assert.Equal(New Boolean(,) {{False}, {True}}, d.DataMissing)
+        Assert.True(d.OpenGENEPOPFile(gen))
+        Assert.Equal(New Boolean(,) {{False}, {False}}, d.DataMissing)
+    End Sub
+
+    <Fact>
     Public Sub Fault_AnalyticalRichnessKeepsLargeNValues()
         Dim d As AlleleCountsInSamples = Spam("# popA" & vbLf & "L1 5 5 0" & vbLf & "# popB" & vbLf & "L1 0 0 2")
         Dim na(,) As Double = Nothing, nu(,) As Double = Nothing

@@ -73,6 +73,7 @@ Public Class CoalescentTests
         island.MakeMigEvoHist_IslandModel(3, 10, 5, 100, 0.2, 0.001, "IAM")
         Assert.Equal(0.05, island.M(0, 4), 12)
         Assert.Equal(0.05, island.M(3, 1), 12)
+        Assert.Equal(0.8, island.M(2, 2), 12)
         Assert.Equal(New Integer() {10, 10, 10, 10, 10}, island.NGenesPerSample)
         Dim linear As New CMigrationHistory
         linear.MakeMigEvoHist_LinearSteppingStones(3, 10, 3, 100, 0.01, 0.001, "IAM")
@@ -208,6 +209,34 @@ Public Class CoalescentTests
         Dim g As New CGenotypesCoalescent
         g.SimulateMigrationData(OnePop(1000, 10, 0.00025, "IAM", 2))
         Assert.Equal(5, g.Genotypes.GetLength(1))
+    End Sub
+
+    <Fact>
+    Public Sub OddGeneCountsKeepEachSampleToItsOwnTips()
+        ' 7 genes give 3 individuals and a gene copy that is counted but in no genotype; the next
+        ' sample starts at its own tips, so every sample's frequencies sum to 1.
+        RandomNumbers.objRandom = New Random(7)
+        Dim mh As New CMigrationHistory
+        mh.MakeMigEvoHist_IslandModel(3, 7, 2, 100, 0.01, 0.001, "IAM")
+        mh.NGenesPerSample(1) = 4
+        Dim mig As New CGenotypesCoalescent
+        mig.SimulateMigrationData(mh)
+        Dim ih As New CIsolationHistory
+        ih.MakeIsoHist_PerfectBifurcatingTree(2, 100, 3, 9, "IAM", 0.001, 100)
+        Dim iso As New CGenotypesCoalescent
+        iso.SimulateIsolationData(ih)
+        For Each g As CGenotypesCoalescent In {mig, iso}
+            For pop As Integer = 0 To 1
+                For locus As Integer = 0 To 2
+                    Dim sum As Double = 0
+                    For a As Integer = 0 To g.NAlleles(locus) - 1
+                        sum += g.AlleleFrequencies(pop, locus, a)
+                    Next
+                    Assert.Equal(1.0, sum, 10)
+                Next
+            Next
+        Next
+        Assert.Equal({3, 2}, mig.NIndsPerPop)
     End Sub
 
     <Fact>

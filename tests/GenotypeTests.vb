@@ -13,6 +13,9 @@ Public Module GenotypeTestFiles
         "a1, 0101", "a2, 0101", "a3, 0101", "a4, 0202", "a5, 0202",
         "a6, 0102", "a7, 0102", "a8, 0102", "a9, 0000", "a10, 0000") & vbLf
 
+    ''' <summary>One population with longer IDs and allele codes 1 and 3, for a second read.</summary>
+    Public ReadOnly Second As String = String.Join(vbLf, "Second", "L1", "POP", "long1, 0103", "long2, 0303") & vbLf
+
     Public Function ReadSamples(ByVal text As String) As CGenotypesInSamples
         Dim g As New CGenotypesInSamples
         Assert.True(g.ReadGENEPOPFile(TempFile(text)))
@@ -79,6 +82,24 @@ Public Class CGENEPOPGenotypesTests
         Assert.Equal(2, gp.NPops)
         Assert.False(WithMessagesClosed(Function() New CGENEPOPGenotypes().ReadGENEPOPFile(TempFile("Population study" & vbLf & "L1" & vbLf & "a, 0101" & vbLf)), nClosed))
         Assert.True(nClosed >= 1)
+    End Sub
+
+    <Fact>
+    Public Sub Fault_ASecondReadStartsAfresh()
+        Dim gp As New CGENEPOPGenotypes, fresh As New CGENEPOPGenotypes
+        Assert.True(gp.ReadGENEPOPFile(TempFile(T1)))
+        Assert.Contains("north", gp.AlleleCountsToString() & gp.GenotypesToString())
+        Assert.True(gp.ReadGENEPOPFile(TempFile(Second)))
+        Assert.True(fresh.ReadGENEPOPFile(TempFile(Second)))
+        Assert.Equal({1, 2, 2}, {gp.NPops, gp.MaxNIndsPerPop, gp.MaxNAlleles})
+        Assert.Equal(fresh.AlleleCountsToString() & fresh.GenotypesToString(), gp.AlleleCountsToString() & gp.GenotypesToString())
+    End Sub
+
+    <Fact>
+    Public Sub Fault_AnUnreadableGenotypeGivesTheMessageAndFalse()
+        Dim nClosed As Integer
+        Assert.False(WithMessagesClosed(Function() New CGENEPOPGenotypes().ReadGENEPOPFile(TempFile("Bad" & vbLf & "L1" & vbLf & "POP" & vbLf & "a1, 0a02" & vbLf)), nClosed))
+        Assert.Equal(1, nClosed)
     End Sub
 
 End Class
@@ -253,6 +274,21 @@ Public Class CGenotypesInSamplesTests
         Assert.Equal(4, eu.PopIDsMaxLength)
     End Sub
 
+    <Fact>
+    Public Sub Fault_ASecondFileReplacesTheCachedTables()
+        Dim g As CGenotypesInSamples = ReadSamples(T1)
+        Assert.Equal(0.25, g.Hexp(0, 0), 10)
+        Assert.False(g.DataMissing(0, 0))
+        Assert.Equal(4, g.NGenotypesPopLocus(1, 1))
+        Assert.Equal(2, g.MaxL_IndIDs)
+        Assert.True(g.ReadGENEPOPFile(TempFile(Second)))
+        Dim f As CGenotypesInSamples = ReadSamples(Second)
+        Assert.Equal(f.Hexp, g.Hexp)
+        Assert.Equal(f.DataMissing, g.DataMissing)
+        Assert.Equal(f.NGenotypesPopLocus, g.NGenotypesPopLocus)
+        Assert.Equal(5, g.MaxL_IndIDs)
+    End Sub
+
 End Class
 
 Public Class CGenotypesInSampleTests
@@ -343,6 +379,28 @@ Public Class CGenotypesInSampleTests
         s.ReadDataFromGENEPOPFile_SinglePopulation(gp, 1)
         Assert.Equal(0.375, s.AlleleFrequencies(1, 0), 10)
         Assert.Equal(0.535714, s.Hexp()(1), 6)
+    End Sub
+
+    <Fact>
+    Public Sub Fault_SimulationsAndReadsDropTheOldDataAndIDs()
+        RandomNumbers.objRandom = New Random(4)
+        Dim ids As String = "ids" & vbLf & "L1" & vbLf & "POP" & vbLf & "a, 0507" & vbLf & "b, 0707" & vbLf
+        Dim s As New CGenotypesInSample
+        Assert.True(s.ReadGENEPOPFile(TempFile(ids)))
+        Assert.Equal(0.25, s.AlleleFrequencies(0, 0), 10)
+        Assert.Equal({4}, s.SampleSizes)
+        s.SimulateGenotypes_Families(2, 4, 3, 5)
+        Assert.Equal({2, 4}, {s.AlleleFrequencies.GetUpperBound(0), s.AlleleFrequencies.GetUpperBound(1)})
+        Assert.Equal({16, 16, 16}, s.SampleSizes)
+        Assert.EndsWith("Locus3" & vbTab & "5", s.NAllelesToString())
+        Dim c As New CGenotypesInSample
+        Assert.True(c.ReadGENEPOPFile(TempFile(ids)))
+        Assert.Equal(7, c.AlleleIDs(0, 1))
+        c.SimulateGenotypesFromBrokenStickFrequencies(5, 1, 3, False)
+        Assert.Equal(New Integer(,) {{1, 2, 3}}, c.AlleleIDs)
+        Assert.Equal(1.0, c.AlleleFrequencies(0, 0) + c.AlleleFrequencies(0, 1) + c.AlleleFrequencies(0, 2), 10)
+        Assert.True(c.ReadGENEPOPFile(TempFile(ids)))
+        Assert.Equal(0.75, c.AlleleFrequencies(0, 1), 10)
     End Sub
 
 End Class

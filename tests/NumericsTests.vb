@@ -261,6 +261,10 @@ Public Class NumericsTests
             walk.Add(String.Join("", c))
         Loop Until c(0) = -1
         Assert.Equal({"012", "013", "014", "023", "024", "034", "123", "124", "134", "234", "-1-1-1"}, walk)
+        ' After the last combination the mask goes back to all zero, its starting state.
+        Dim mask() As Integer = {0, 0, 1, 1}
+        NextCombination_List(mask, 2)
+        Assert.Equal({0, 0, 0, 0}, mask)
     End Sub
 
 #End Region
@@ -284,6 +288,7 @@ Public Class NumericsTests
         Assert.Equal("value", Strings_FirstStringAfterString("Name:  value next", "Name:", False, "SPACE"))
         Assert.Equal("abc", Strings_StringBeforeString("abc=def", "=", False))
         Assert.Equal("ab", Strings_StringBetween("x[ab]y", "[", "]"))
+        Assert.Equal("v", Strings_StringBetween("key=""v"" end", "=""", """"))
         Assert.True(Strings_StringContainsString("hello", "ll"))
     End Sub
 

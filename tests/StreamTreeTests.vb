@@ -22,4 +22,21 @@ Public Class StreamTreeTests
         Assert.Equal(1.0, st.RSquared(b), 6)
     End Sub
 
+    <Fact>
+    Public Sub SimulatedTenSampleTreeIsATree()
+        ' On a tree the sections between two samples are those on just one of their paths from A.
+        RandomNumbers.objRandom = New Random(1)
+        Dim st As New CStreamTree
+        st.MakeSimulatedStreamTree()
+        Dim row As Integer = 9
+        For i As Integer = 1 To 9
+            For j As Integer = i + 1 To 9
+                For k As Integer = 0 To 13
+                    Assert.Equal(st.NetworkArray(i - 1, k) Xor st.NetworkArray(j - 1, k), st.NetworkArray(row, k))
+                Next
+                row += 1
+            Next
+        Next
+    End Sub
+
 End Class
