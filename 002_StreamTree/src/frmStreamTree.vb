@@ -170,7 +170,7 @@ Public Class frmStreamTree
 
     End Sub
 
-    Private Sub MenuItem6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MenuSimulateStreamTree_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         'Simulate stream tree. Calculate RSquared.
 
         ClearDesktopLog()
@@ -198,8 +198,7 @@ Public Class frmStreamTree
             ' Each log row starts with the StreamTree R squared, then the NJ tree R squared,
             ' followed by the branch lengths, all tab separated.
             WriteToDesktopLog(CStr(rst) & vbTab & CStr(rstnj) & vbTab)
-            ' Writes the first 14 estimated branch lengths, so x must hold at least 14 values.
-            For j As Integer = 0 To 13
+            For j As Integer = 0 To st.NBranches - 1
                 WriteToDesktopLog(CStr(x(j)) & vbTab)
             Next
             WriteToDesktopLog(vbNewLine)
@@ -207,7 +206,7 @@ Public Class frmStreamTree
         Next
     End Sub
 
-    Private Sub MenuItem3_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MenuSimulateLinearStreamSystem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         'simulate linear stream system. Compare RSquared values from
         'STREAMTREE and NJTREE analysis
         ClearDesktopLog()
@@ -233,8 +232,7 @@ Public Class frmStreamTree
             End With
 
             WriteToDesktopLog(CStr(rst) & vbTab & CStr(rstnj) & vbTab)
-            ' Writes the first 7 estimated branch lengths, so x must hold at least 7 values.
-            For j As Integer = 0 To 6
+            For j As Integer = 0 To st.NBranches - 1
                 WriteToDesktopLog(CStr(x(j)) & vbTab)
             Next
             WriteToDesktopLog(vbNewLine)
@@ -242,7 +240,7 @@ Public Class frmStreamTree
         Next
     End Sub
 
-    Private Sub MenuItem4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MenuSimulateHierarchicalStreamSystem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         'simulate hierarchical stream system. Compare RSquared values 
         'from STREAMTREE and NJTREE analysis
 
@@ -268,8 +266,7 @@ Public Class frmStreamTree
             End With
 
             WriteToDesktopLog(CStr(rst) & vbTab & CStr(rstnj) & vbTab)
-            ' Writes the first 13 estimated branch lengths, so x must hold at least 13 values.
-            For j As Integer = 0 To 12
+            For j As Integer = 0 To st.NBranches - 1
                 WriteToDesktopLog(CStr(x(j)) & vbTab)
             Next
             WriteToDesktopLog(vbNewLine)
