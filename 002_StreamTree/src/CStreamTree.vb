@@ -156,16 +156,16 @@ Public Class CStreamTree
 
         'PURPOSE: Construct imaginary Stream Tree object for debugging.
 
-        Dim sim2 As New CMigrationHistory
+        Dim mySIM As New CMigrationHistory
         Dim i As Integer
         Dim k, j As Integer
-        Dim n2() As Integer = {1000, 1000, 1000, 1000, 1000, 1000, 1000, 1000, 1000, 1000}
-        Dim n3() As Integer = {100, 100, 100, 100, 100, 100, 100, 100, 100, 100}
+        Dim arrNe() As Integer = {1000, 1000, 1000, 1000, 1000, 1000, 1000, 1000, 1000, 1000}
+        Dim arrNGenesPerSample() As Integer = {100, 100, 100, 100, 100, 100, 100, 100, 100, 100}
         Dim m(,) As Double
         Dim network(,,) As Integer
         Dim popA, popB, popC, popD, popE, popF, popG, popH, popI, popJ As Integer
         Dim z As Double
-        Dim zz As CGenotypesInSamples
+        Dim objGenotypes As CGenotypesInSamples
         Dim thetas(,) As Double
         Dim sw As Integer
         Dim branchlengths() As Double
@@ -177,7 +177,7 @@ Public Class CStreamTree
         Me.mNSamples = 10
         Me.mNBranches = 14
         ReDim Me.mSampleIDS(0 To Me.mNSamples - 1)
-        For i = 0 To 9
+        For i = 0 To Me.mNSamples - 1
             Me.mSampleIDS(i) = CStr(i)
         Next
 
@@ -306,24 +306,22 @@ Public Class CStreamTree
             Next
         Next
 
-        With sim2
+        With mySIM
             .M = m
             .MutationModel = "IAM"
             .NLoci = 96
             .NSamples = mNSamples
-            .Ne = n2
-            .NGenesPerSample = n3
+            .Ne = arrNe
+            .NGenesPerSample = arrNGenesPerSample
             .u = 0.0001
         End With
 
-        zz = New CGenotypesInSamples
-        zz.SimulateCoalescentData_Migration(sim2)
-        thetas = zz.ThetaWCPairwise()
+        objGenotypes = New CGenotypesInSamples
+        objGenotypes.SimulateCoalescentData_Migration(mySIM)
+        thetas = objGenotypes.ThetaWCPairwise()
 
-        ' The bounds 0 To 44 and 0 To 13 are fixed to 45 pairs of 10 samples and 14 sections. They
-        ' must change if mNSamples or mNBranches change above.
-        ReDim Me.mDObs(0 To 44)
-        ReDim Me.mNetworkArray(0 To 44, 0 To 13)
+        ReDim Me.mDObs(0 To Me.NComparisons - 1)
+        ReDim Me.mNetworkArray(0 To Me.NComparisons - 1, 0 To Me.mNBranches - 1)
         k = 0
         For i = 0 To Me.mNSamples - 1
             For j = i + 1 To Me.mNSamples - 1
@@ -348,16 +346,16 @@ Public Class CStreamTree
 
         'PURPOSE: Construct imaginary Stream Tree object for debugging.
 
-        Dim sim2 As New CMigrationHistory
+        Dim mySIM As New CMigrationHistory
         Dim i As Integer
         Dim k, j As Integer
-        Dim n2() As Integer = {1000, 1000, 1000, 1000, 1000, 1000, 1000, 1000}
-        Dim n3() As Integer = {100, 100, 100, 100, 100, 100, 100, 100}
+        Dim arrNe() As Integer = {1000, 1000, 1000, 1000, 1000, 1000, 1000, 1000}
+        Dim arrNGenesPerSample() As Integer = {100, 100, 100, 100, 100, 100, 100, 100}
         Dim m(,) As Double
         Dim network(,,) As Integer
         Dim popA, popB, popC, popD, popE, popF, popG, popH As Integer
         Dim z As Double
-        Dim zz As CGenotypesInSamples
+        Dim objGenotypes As CGenotypesInSamples
         Dim thetas(,) As Double
         Dim sw As Integer
         Dim branchlengths() As Double
@@ -369,7 +367,7 @@ Public Class CStreamTree
         Me.mNSamples = 8
         Me.mNBranches = 13
         ReDim Me.mSampleIDS(0 To Me.mNSamples - 1)
-        For i = 0 To 7
+        For i = 0 To Me.mNSamples - 1
             Me.mSampleIDS(i) = CStr(i)
         Next
 
@@ -477,25 +475,24 @@ Public Class CStreamTree
         Next
 
 
-        With sim2
+        With mySIM
             .M = m
             .MutationModel = "IAM"
             .NLoci = 4
             .NSamples = mNSamples
-            .Ne = n2
-            .NGenesPerSample = n3
+            .Ne = arrNe
+            .NGenesPerSample = arrNGenesPerSample
             .u = 0.0001
         End With
 
-        zz = New CGenotypesInSamples
-        zz.SimulateCoalescentData_Migration(sim2)
-        zz.CalculateCountsFrequenciesSampleSizes()
-        thetas = zz.ThetaWCPairwise()
+        objGenotypes = New CGenotypesInSamples
+        objGenotypes.SimulateCoalescentData_Migration(mySIM)
+        objGenotypes.CalculateCountsFrequenciesSampleSizes()
+        thetas = objGenotypes.ThetaWCPairwise()
 
 
-        ' 0 To 27 and 0 To 12 match the 28 pairs of 8 samples and the 13 sections set above.
-        ReDim Me.mDObs(0 To 27)
-        ReDim Me.mNetworkArray(0 To 27, 0 To 12)
+        ReDim Me.mDObs(0 To Me.NComparisons - 1)
+        ReDim Me.mNetworkArray(0 To Me.NComparisons - 1, 0 To Me.mNBranches - 1)
         k = 0
         For i = 0 To Me.mNSamples - 1
             For j = i + 1 To Me.mNSamples - 1
@@ -519,7 +516,7 @@ Public Class CStreamTree
         Dim i, j, k, l As Integer
         Dim m(,) As Double
         Dim network(,,) As Integer
-        Dim zz As CGenotypesInSamples
+        Dim objGenotypes As CGenotypesInSamples
         Dim sw As Integer
 
 
@@ -562,17 +559,17 @@ Public Class CStreamTree
 
 
         '--------------------------------------------------------
-        zz = New CGenotypesInSamples
-        zz.SimulateCoalescentData_Migration(mySIM)
-        m = zz.Ds()
+        objGenotypes = New CGenotypesInSamples
+        objGenotypes.SimulateCoalescentData_Migration(mySIM)
+        m = objGenotypes.Ds()
         ' Reading m(0, 7) requires mmNPops to be at least 8.
-        WriteToDesktopLog2(zz.HexpGlobal & vbTab & zz.ThetaWC & vbTab & m(0, 1) & vbTab & m(0, 7) & vbNewLine)
+        WriteToDesktopLog2(objGenotypes.HexpGlobal & vbTab & objGenotypes.ThetaWC & vbTab & m(0, 1) & vbTab & m(0, 7) & vbNewLine)
 
 
-        ReDim Me.mDObs(0 To CInt((mmNPops * (mmNPops - 1)) / 2 - 1))
+        ReDim Me.mDObs(0 To Me.NComparisons - 1)
         ' This array is given mmNPops columns, while mNBranches is mmNPops - 1. The loop below
         ' never sets the last column, so it stays zero.
-        ReDim Me.mNetworkArray(0 To CInt((mmNPops * (mmNPops - 1)) / 2 - 1), 0 To mmNPops - 1)
+        ReDim Me.mNetworkArray(0 To Me.NComparisons - 1, 0 To mmNPops - 1)
         k = 0
         For i = 0 To Me.mNSamples - 1
             For j = i + 1 To Me.mNSamples - 1
@@ -904,8 +901,8 @@ Public Class CStreamTree
 
         Dim I0, I1, I2, I3, I4 As Double
         Dim Y(,) As Double
-        Dim lowestNetwork As Double
-        Dim iOldest As Integer
+        Dim lowestBranchLength As Double
+        Dim iLowest As Integer
 
         'Do standard backwards variable selection
         mmNBranches = Me.mNBranches
@@ -928,14 +925,14 @@ Public Class CStreamTree
         'Kluge to keep the same line of code as before.
         'Will now call the same procedure twice, except that the 2nd call allows negative branch length parameters.
 
-        lowestNetwork = 9999
+        lowestBranchLength = 9999
         ' 9999 serves as the starting minimum, so fitted lengths are assumed to be below it.
-        ' iOldest ends as the index of the lowest fitted length.
-        iOldest = -1
+        ' iLowest ends as the index of the lowest fitted length.
+        iLowest = -1
         For j = 0 To mmNBranches - 1
-            If arrBest(j) < lowestNetwork Then
-                lowestNetwork = arrBest(j)
-                iOldest = j
+            If arrBest(j) < lowestBranchLength Then
+                lowestBranchLength = arrBest(j)
+                iLowest = j
             End If
             ' Negatives are set to zero in place, so arrBest is a feasible start for the simplex,
             ' which scores any negative length as 999999.
@@ -947,7 +944,7 @@ Public Class CStreamTree
 
         ' A fit whose lowest length is exactly zero does not return here and goes through both
         ' constrained routes.
-        If lowestNetwork > 0 Then
+        If lowestBranchLength > 0 Then
             EstimateBranchLengths = arrBest
             Exit Function
         Else
@@ -972,19 +969,19 @@ Public Class CStreamTree
                                         arrBest2,
                                         False)
 
-        ' Each pass removes column iOldest from Y and its original section number from
+        ' Each pass removes column iLowest from Y and its original section number from
         ' arrBackwardsSelection by shifting the later entries left. It then refits on the
         ' remaining columns. For example, with 5 sections and section 2 dropped, the map becomes
         ' [0, 1, 3, 4].
         Do
             'roll the network chain up.
-            For j = iOldest To mmNBranches - 2
+            For j = iLowest To mmNBranches - 2
                 arrBackwardsSelection(j) = arrBackwardsSelection(j + 1)
             Next
 
 
             For i = 0 To NComparisons - 1
-                For j = iOldest To mmNBranches - 2
+                For j = iLowest To mmNBranches - 2
                     Y(i, j) = Y(i, j + 1)
                 Next
             Next
@@ -995,16 +992,16 @@ Public Class CStreamTree
             ReDim Preserve Y(0 To NComparisons - 1, 0 To mmNBranches - 1)
             arrReduced = EstimateBranchLengths_LinearAlgebra(Y)
 
-            lowestNetwork = 9999
-            iOldest = -1
+            lowestBranchLength = 9999
+            iLowest = -1
             For j = 0 To mmNBranches - 1
-                If arrReduced(j) < lowestNetwork Then
-                    lowestNetwork = arrReduced(j)
-                    iOldest = j
+                If arrReduced(j) < lowestBranchLength Then
+                    lowestBranchLength = arrReduced(j)
+                    iLowest = j
                 End If
             Next
 
-        Loop While lowestNetwork < 0
+        Loop While lowestBranchLength < 0
 
         'Roll the network chain back down and fill the branches not used in this run with zeros.
         ReDim arrBest3(0 To Me.mNBranches - 1)
@@ -1041,7 +1038,6 @@ Public Class CStreamTree
     ''' </summary>
     Public Function EstimateBranchLengths_LinearAlgebra(ByVal X(,) As Double) As Double()
         Dim XPrime(,) As Double
-        Dim BranchLengths() As Double
         Dim RHS(,) As Double
 
         'PURPOSE: Find the estimate of the migration rates using linear algebraic formulae.
@@ -1049,9 +1045,7 @@ Public Class CStreamTree
         RHS = MatrixProduct(XPrime, X)
         RHS = MatrixInverse_GaussJordan(RHS)
         RHS = MatrixProduct(RHS, XPrime)
-        BranchLengths = MatrixProduct(RHS, Me.mDObs)
-
-        Return BranchLengths
+        Return MatrixProduct(RHS, Me.mDObs)
     End Function
     ''' <summary>
     ''' R^2 = 1 - SSR/SST. It returns -1 whenever the fit is worse than the mean, instead of a
