@@ -32,17 +32,17 @@ Public Module FileProcedures
     ''' writes to a fresh file. A cancelled dialog returns an empty string.
     ''' </summary>
     Public Function Files_GetFileNameToSaveAs(ByVal strFilter As String, Optional ByVal strTitle As String = "") As String
-        Dim sfdFileToOpen As New System.Windows.Forms.SaveFileDialog
-        With sfdFileToOpen
+        Dim sfdFileToSave As New System.Windows.Forms.SaveFileDialog
+        With sfdFileToSave
             .Filter = strFilter
             .Title = strTitle
             .OverwritePrompt = True
             .ShowDialog()
         End With
-        If System.IO.File.Exists(sfdFileToOpen.FileName) Then
-            System.IO.File.Delete(sfdFileToOpen.FileName)
+        If System.IO.File.Exists(sfdFileToSave.FileName) Then
+            System.IO.File.Delete(sfdFileToSave.FileName)
         End If
-        Return sfdFileToOpen.FileName
+        Return sfdFileToSave.FileName
     End Function
     ''' <summary>
     ''' An existing file is deleted first because CreateNew throws if the file is still there. The

@@ -45,7 +45,7 @@ Public Module Strings
         Dim strDummy As String
         Dim lngIndex As Integer
         Dim lngSpaceCount As Integer
-        Dim lngExtraChar As String
+        Dim strExtraChar As String
 
         ' Delimiters are stripped from both ends first, so the scan below never yields an empty
         ' token for leading delimiters. The names go across untranslated because
@@ -72,7 +72,7 @@ Public Module Strings
                 Junk1 = ":"
             Case "LINEFEED"
                 Junk1 = vbLf
-                lngExtraChar = vbCr
+                strExtraChar = vbCr
         End Select
 
 
@@ -93,7 +93,7 @@ Public Module Strings
                 Junk2 = ":"
             Case "LINEFEED"
                 Junk2 = vbLf
-                lngExtraChar = vbCr
+                strExtraChar = vbCr
             Case ""
         End Select
 
@@ -114,7 +114,7 @@ Public Module Strings
                 Junk3 = ":"
             Case "LINEFEED"
                 Junk3 = vbLf
-                lngExtraChar = vbCr
+                strExtraChar = vbCr
             Case ""
         End Select
 
@@ -135,7 +135,7 @@ Public Module Strings
                 Junk4 = ":"
             Case "LINEFEED"
                 Junk4 = vbLf
-                lngExtraChar = vbCr
+                strExtraChar = vbCr
             Case ""
         End Select
 
@@ -156,7 +156,7 @@ Public Module Strings
                 Junk5 = ":"
             Case "LINEFEED"
                 Junk5 = vbLf
-                lngExtraChar = vbCr
+                strExtraChar = vbCr
             Case ""
         End Select
 
@@ -177,7 +177,7 @@ Public Module Strings
                 Junk6 = ":"
             Case "LINEFEED"
                 Junk6 = vbLf
-                lngExtraChar = vbCr
+                strExtraChar = vbCr
             Case ""
         End Select
 
@@ -205,10 +205,10 @@ Public Module Strings
                 Case Junk6
                     Exit For
 
-                ' lngExtraChar is set only when LINEFEED is named, so a carriage return also ends
+                ' strExtraChar is set only when LINEFEED is named, so a carriage return also ends
                 ' the token and CR LF line endings split like a bare LF. Otherwise it is Nothing,
                 ' which equals only an empty string and so matches no character.
-                Case lngExtraChar
+                Case strExtraChar
                     Exit For
 
             End Select
@@ -245,7 +245,7 @@ Public Module Strings
                     lngSpaceCount = lngSpaceCount + 1
                 Case Junk6
                     lngSpaceCount = lngSpaceCount + 1
-                Case lngExtraChar
+                Case strExtraChar
                     lngSpaceCount = lngSpaceCount + 1
                 Case Else
                     Exit For
@@ -279,7 +279,7 @@ Public Module Strings
             ' Unused delimiters keep the Char default, Chr(0), so a null character in the text is
             ' treated as a delimiter here and again in the parse below, and both passes agree on
             ' the count.
-            Select Case CType(charTest, Char)
+            Select Case charTest
                 Case Delimiter1
                     blnNextChar = False
                 Case Delimiter2
@@ -771,7 +771,7 @@ Public Module Strings
 
         Dim strText As String
         Dim lngText, lngCount As Integer
-        Dim lngExtraChar As String
+        Dim strExtraChar As String
 
         ' Same translation as in Strings_GetNextString: known names become characters, other
         ' values are used literally, and empty values match nothing.
@@ -793,7 +793,7 @@ Public Module Strings
 
             Case "LINEFEED"
                 Junk1 = vbLf
-                lngExtraChar = vbCr
+                strExtraChar = vbCr
         End Select
 
         Select Case Junk2
@@ -813,7 +813,7 @@ Public Module Strings
                 Junk2 = ":"
             Case "LINEFEED"
                 Junk2 = vbLf
-                lngExtraChar = vbCr
+                strExtraChar = vbCr
             Case ""
         End Select
 
@@ -834,7 +834,7 @@ Public Module Strings
                 Junk3 = ":"
             Case "LINEFEED"
                 Junk3 = vbLf
-                lngExtraChar = vbCr
+                strExtraChar = vbCr
             Case ""
         End Select
 
@@ -855,7 +855,7 @@ Public Module Strings
                 Junk4 = ":"
             Case "LINEFEED"
                 Junk4 = vbLf
-                lngExtraChar = vbCr
+                strExtraChar = vbCr
             Case ""
         End Select
 
@@ -876,7 +876,7 @@ Public Module Strings
                 Junk5 = ":"
             Case "LINEFEED"
                 Junk5 = vbLf
-                lngExtraChar = vbCr
+                strExtraChar = vbCr
             Case ""
         End Select
 
@@ -897,7 +897,7 @@ Public Module Strings
                 Junk6 = ":"
             Case "LINEFEED"
                 Junk6 = vbLf
-                lngExtraChar = vbCr
+                strExtraChar = vbCr
             Case ""
         End Select
 
@@ -919,7 +919,7 @@ Public Module Strings
                         lngCount = lngCount + 1
                     Case Junk6
                         lngCount = lngCount + 1
-                    Case lngExtraChar
+                    Case strExtraChar
                         lngCount = lngCount + 1
                     Case Else
                         Exit For
