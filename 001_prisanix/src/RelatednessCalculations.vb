@@ -141,7 +141,7 @@ Public Module RelatednessCalculations
         Dim GenoCase As Integer
 
         ' Possible Genotype Cases
-        ' 1) a11a11:a11a11
+        ' 1) a1a1:a1a1
         ' 2) a1a1:a2a2
         ' 3) a1a1:a1a2
         ' 4) a1a1:a2a3
@@ -515,7 +515,6 @@ Public Module RelatednessCalculations
     Public Function GenotypeCaseOrdered(ByRef a1 As Integer, ByRef a2 As Integer, ByRef b1 As Integer, ByRef b2 As Integer) As Integer
         'RETURNS: (Integer) a number between 1 and 9 indicating the genotype case considered, based on the ordered observed Alleles
         'ARGUMENTS: a1, a2, b1, b2, the observed alleles. NOTE: a1 and a2 are common to the same individual, b1 and b2 are common to the same individual
-        'REQUIRES: REQ-7
 
 
         'This function takes two sets of alleles (a1,a2) and (b1,b2), each which are ORDERED
@@ -664,7 +663,6 @@ Public Module RelatednessCalculations
         'ARGUMENTS: p1 and p2 are the identified alleles for the known parent
         '           o1 and o2 are the identififed alleles for the unknown offspring
         '           f1 and f2 are the allelic frequencies observed
-        'REQUIRES: REQ-8
 
         'In the general case, this is a relatively sucessful methods of computing transmission probability of two bi-allelic alleles
         'when the mother, father, or offspring genotype is unknown. However, here we are dealing with
@@ -776,7 +774,6 @@ Public Module RelatednessCalculations
     Public Function NAllelesShared(ByVal a1 As Integer, ByVal a2 As Integer, _
     ByVal b1 As Integer, ByVal b2 As Integer) As Object
         'RETURNS: (Object) the paired number of common unique alleles between two sets of possible alleles (a1,a2) and (b1,b2)
-        'REQUIRES: REQ-7
 
         Dim numcommon As Integer = 0 'For the number shared among groups
         ' In-phase matches (a1-b1, a2-b2) and crossed matches (a1-b2, a2-b1) are counted apart and
@@ -814,15 +811,14 @@ Public Module RelatednessCalculations
         'calculate similarity between two individuals at one locus based on their genotype case
 
         Dim GenoCase As Integer
-        ' These placeholder frequencies are passed in an order unlike their names; they are only
-        ' reordered and never read.
-        Dim FirstGroupIndex As Double = -1
-        Dim FourthGroupIndex As Double = -1
-        Dim ThirdGroupIndex As Double = -1
-        Dim SecondGroupIndex As Double = -1
+        ' These placeholder frequencies are only reordered by GenotypeCase and never read.
+        Dim f1 As Double = -1
+        Dim f2 As Double = -1
+        Dim f3 As Double = -1
+        Dim f4 As Double = -1
 
         'set the genotype case
-        GenoCase = GenotypeCase(a1, a2, a3, a4, FirstGroupIndex, FourthGroupIndex, ThirdGroupIndex, SecondGroupIndex)
+        GenoCase = GenotypeCase(a1, a2, a3, a4, f1, f2, f3, f4)
 
         'identify similarty based on the genotype case
         If GenoCase = 1 Then
