@@ -162,12 +162,12 @@ Public Module Linear_Algebra
 		ReDim returnValue(row - 1, row - 1)
 
 		'2 construct an augmented matrix
-		Dim rowCheck2(row - 1, 2 * row - 1) As Object
+		Dim augmentedMatrix(row - 1, 2 * row - 1) As Object
 
 		'First Half of Augmented Matrix
 		For CounterK = 0 To row - 1
 			For CounterJ = 0 To row - 1
-				rowCheck2(CounterJ, CounterK) = MatrixA(CounterJ, CounterK)
+				augmentedMatrix(CounterJ, CounterK) = MatrixA(CounterJ, CounterK)
 			Next CounterJ
 		Next CounterK
 		'End First Half of matrix
@@ -175,7 +175,7 @@ Public Module Linear_Algebra
 		'Identity matrix (2nd half of augmented matrix
 		For Counter = 0 To row - 1
 			' Column Counter + row is the identity part for row Counter.
-			rowCheck2(Counter, Counter + row) = 1
+			augmentedMatrix(Counter, Counter + row) = 1
 		Next Counter
 		'End Identity matrix - Augmented matrix is now created
 
@@ -184,11 +184,11 @@ Public Module Linear_Algebra
 
 			' A zero diagonal is replaced by swapping in the first row below it that has a nonzero
 			' entry in this column.
-			If rowCheck2(cnt, cnt) = 0 Then
+			If augmentedMatrix(cnt, cnt) = 0 Then
 
 				For Counter = cnt + 1 To row - 1
 
-					If rowCheck2(Counter, cnt) <> 0 Then
+					If augmentedMatrix(Counter, cnt) <> 0 Then
 						Holder = Counter
 						Exit For
 					End If
@@ -196,19 +196,19 @@ Public Module Linear_Algebra
 				Next Counter
 
 				For CounterJ = cnt To (row * 2) - 1
-					d = rowCheck2(cnt, CounterJ)
-					rowCheck2(cnt, CounterJ) = rowCheck2(Holder, CounterJ)
-					rowCheck2(Holder, CounterJ) = d
+					d = augmentedMatrix(cnt, CounterJ)
+					augmentedMatrix(cnt, CounterJ) = augmentedMatrix(Holder, CounterJ)
+					augmentedMatrix(Holder, CounterJ) = d
 				Next CounterJ
 
 			End If
 
 			' i is the pivot; the working row is divided by it, so the pivot becomes 1.
-			i = rowCheck2(cnt, cnt)
+			i = augmentedMatrix(cnt, cnt)
 
 			'divide current working row by i
 			For Counter = cnt To 2 * row - 1
-				rowCheck2(cnt, Counter) = rowCheck2(cnt, Counter) / i
+				augmentedMatrix(cnt, Counter) = augmentedMatrix(cnt, Counter) / i
 			Next Counter
 
 			'Add in current working row to facilitate the zeroing of the matrix
@@ -223,12 +223,12 @@ Public Module Linear_Algebra
 				End If
 
 				'0 Find row ++ before && after
-				If rowCheck2(Counter, cnt) <> 0 Then
+				If augmentedMatrix(Counter, cnt) <> 0 Then
 
 					' The pivot is already 1 here, so i is simply the entry to be eliminated.
-					i = rowCheck2(Counter, cnt) / rowCheck2(cnt, cnt)
+					i = augmentedMatrix(Counter, cnt) / augmentedMatrix(cnt, cnt)
 					For CounterK = cnt To 2 * row - 1
-						rowCheck2(Counter, CounterK) = rowCheck2(Counter, CounterK) - (rowCheck2(cnt, CounterK) * i)
+						augmentedMatrix(Counter, CounterK) = augmentedMatrix(Counter, CounterK) - (augmentedMatrix(cnt, CounterK) * i)
 					Next CounterK
 
 				End If
@@ -239,7 +239,7 @@ Public Module Linear_Algebra
 		' The right half of the augmented matrix is copied out as the inverse.
 		For Counter = 0 To row - 1
 			For CounterJ = 0 To row - 1
-				returnValue(Counter, CounterJ) = rowCheck2(Counter, row + CounterJ)
+				returnValue(Counter, CounterJ) = augmentedMatrix(Counter, row + CounterJ)
 			Next CounterJ
 		Next Counter
 		Return returnValue
@@ -297,11 +297,11 @@ Public Module Linear_Algebra
 		Dim row, dim_ As Integer
 		Dim maxRow As Integer = A.GetUpperBound(0)
 		Dim maxDim_ As Integer = A.GetUpperBound(1)
-		Dim maxCol As Integer = B.GetUpperBound(0)
+		Dim maxDimB As Integer = B.GetUpperBound(0)
 		Dim returnValue(maxRow) As Double
 
 		' The length of B must match the column count of A, or error 9999 is raised.
-		If (maxDim_ <> maxCol) Then
+		If (maxDim_ <> maxDimB) Then
 			Err.Raise(9999)
 		End If
 

@@ -667,9 +667,9 @@ Public Module NumericalRecipes
 		' c is Static but is reassigned at level 1 of every call, so the previous call's value is
 		' never used.
 		Static c As Double
-		Dim s, x, del, olds, eps, T1, T2, dum, Dotprod As Double
+		Dim s, x, del, olds, eps, T1, T2, dum, errEstimate As Double
 		Dim i, j, k, index1, NMAXp, NMAX, KM, M, n As Integer
-		Dim T1Array() As Double
+		Dim cArray() As Double
 		Dim hArray() As Double
 		Dim Parameters() As Double
 
@@ -688,7 +688,7 @@ Public Module NumericalRecipes
 		' K is the number of most recent estimates fed to the extrapolation.
 		K = 5									' number of points to be used in the extrapolation
 
-		ReDim T1Array(NMAX - 1)
+		ReDim cArray(NMAX - 1)
 		ReDim hArray(NMAX)
 
 		' hArray holds the squared step relative to level 1. Each level divides the step by 3, so
@@ -767,7 +767,7 @@ Public Module NumericalRecipes
 			If c <= 0 Or Double.IsInfinity(c) Then Err.Raise(9999)
 
 			' Once K estimates exist, entries i - K to i - 1 are extrapolated to zero step size.
-			T1Array(i - 1) = c
+			cArray(i - 1) = c
 
 			' Now that K points have been evaluated, we can use polynomial extrapolation to
 			' estimate the error (for trapezoidal rule error est propto N^(-2)).
@@ -776,11 +776,10 @@ Public Module NumericalRecipes
 			' or at zero error estimate
 
 			If (i >= K) Then
-				' Dotprod=error estimate
-				IntegrateFunction = PolynomialInterpolation_TrapezoidalRule1(i - K, hArray, T1Array, K, 0, Dotprod)
+				IntegrateFunction = PolynomialInterpolation_TrapezoidalRule1(i - K, hArray, cArray, K, 0, errEstimate)
 
 				' if converged
-				If Math.Abs(Dotprod) < eps * Math.Abs(IntegrateFunction) Then
+				If Math.Abs(errEstimate) < eps * Math.Abs(IntegrateFunction) Then
 					' The function result already holds the extrapolated value when this exit is
 					' taken.
 					Exit Function

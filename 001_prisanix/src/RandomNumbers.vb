@@ -214,8 +214,7 @@ Public Module RandomNumbers
             For j = 1 To CInt(a)
                 x = x * RandomDouble()
             Next j
-            s = -Math.Log(x)
-            Return s
+            Return -Math.Log(x)
         Else
             ' Covers non-integer shapes above 1 and integer shapes of 6 or more.
             am = a - 1 'this is the case where alpha > 1. This is translated from
