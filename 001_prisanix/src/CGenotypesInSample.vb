@@ -278,21 +278,21 @@ Partial Public Class CGenotypesInSample
         ReDim Genotypes(NOffspring - 1, Nl - 1, 1)
         ReDim SampleIDs(NOffspring - 1)
 
-        Dim m1, f1, xOffspring, yOffspring As Integer
-        Dim fy, a, aF, aM, bF, bM As Integer
+        Dim m1, f1, xOffspring, iMale As Integer
+        Dim yOffspring, a, aF, aM, bF, bM As Integer
         Dim NSibs(NMales - 1), NSibsFemale(NFemales - 1) As Integer
 
         ' These now hold, per offspring, the index of its mother and father.
         ReDim FemaleID(NOffspring - 1), MaleID(NOffspring - 1)
         For n = 0 To NOffspring - 1
             j = RandomInteger(0, NFemales - 1)
-            yOffspring = RandomInteger(0, NMales - 1)
-            NSibs(yOffspring) += 1
+            iMale = RandomInteger(0, NMales - 1)
+            NSibs(iMale) += 1
             NSibsFemale(j) += 1
             FemaleID(n) = j
-            MaleID(n) = yOffspring
+            MaleID(n) = iMale
 
-            SampleIDs(n) = "F" & j & ".M" & yOffspring
+            SampleIDs(n) = "F" & j & ".M" & iMale
             ' IDs are padded to 7 characters to align columns in text output. Example: "F3.M12".
             SampleIDs(n) = SampleIDs(n).PadRight(7)
         Next
@@ -302,15 +302,15 @@ Partial Public Class CGenotypesInSample
         ' half sibs and 0 otherwise. It relies on the ReDim above having zeroed the array.
         For xOffspring = 0 To NOffspring - 1
 
-            For fy = 0 To NOffspring - 1
+            For yOffspring = 0 To NOffspring - 1
 
-                If xOffspring = fy Then
-                    mRelatednessParametric(xOffspring, fy) = 1
+                If xOffspring = yOffspring Then
+                    mRelatednessParametric(xOffspring, yOffspring) = 1
                 Else
                     ' do they share the mother?
-                    If FemaleID(xOffspring) = FemaleID(fy) Then mRelatednessParametric(xOffspring, fy) += 0.25
+                    If FemaleID(xOffspring) = FemaleID(yOffspring) Then mRelatednessParametric(xOffspring, yOffspring) += 0.25
                     ' do they share the father?
-                    If MaleID(xOffspring) = MaleID(fy) Then mRelatednessParametric(xOffspring, fy) += 0.25
+                    If MaleID(xOffspring) = MaleID(yOffspring) Then mRelatednessParametric(xOffspring, yOffspring) += 0.25
                 End If
 
             Next
@@ -377,12 +377,12 @@ Partial Public Class CGenotypesInSample
             For n = 0 To NOffspring - 1
 
 
-                yOffspring = MaleID(n)
+                iMale = MaleID(n)
                 j = FemaleID(n)
 
                 ' Offspring allele 0 comes from the mother and allele 1 from the father.
                 If RandomDouble() < 0.5 Then aF = FemaleGenotypes(j, i, 0) Else aF = FemaleGenotypes(j, i, 1)
-                If RandomDouble() < 0.5 Then aM = MaleGenotypes(yOffspring, i, 0) Else aM = MaleGenotypes(yOffspring, i, 1)
+                If RandomDouble() < 0.5 Then aM = MaleGenotypes(iMale, i, 0) Else aM = MaleGenotypes(iMale, i, 1)
 
                 ' update genotypes
                 Genotypes(n, i, 0) = aF
@@ -426,10 +426,10 @@ Partial Public Class CGenotypesInSample
 
         Dim MyFGT As Integer
         Dim FamilyID(NOffspring - 1) As Integer
-        Dim i, n, f, m, j, fy, x, aF, aM, bF, bM As Integer
+        Dim i, n, f, m, j, y, x, aF, aM, bF, bM As Integer
         Dim mySire(NOffspring - 1), myDam(NOffspring - 1) As Integer
         Dim Frequencies() As Double
-        Dim a, a1, i1, n1, NFamilies As Integer
+        Dim a, a1, i1, n1, FamilySize As Integer
 
         ClearData()
         ReDim mRelatednessParametric(NOffspring - 1, NOffspring - 1)
@@ -443,8 +443,8 @@ Partial Public Class CGenotypesInSample
         ' still simulated for every family counted in MyFGT.
         Do
             MyFGT = MyFGT + 1 ' this is the # of this family
-            NFamilies = RandomNumberPoisson(4) ' choose how many offspring this couple had
-            For n1 = 0 To NFamilies - 1
+            FamilySize = RandomNumberPoisson(4) ' choose how many offspring this couple had
+            For n1 = 0 To FamilySize - 1
                 i1 = i1 + 1
                 If i1 > NOffspring Then Exit Do ' if we're at the end of filling up the individuals then quit! Done!
 
@@ -457,21 +457,21 @@ Partial Public Class CGenotypesInSample
         Loop
 
 
-        Dim Child(,,) As Integer
-        Dim Child2(,,) As Integer
+        Dim DamGenotypes(,,) As Integer
+        Dim SireGenotypes(,,) As Integer
 
 
         For x = 0 To NOffspring - 1
 
-            For fy = 0 To NOffspring - 1
+            For y = 0 To NOffspring - 1
 
-                If x = fy Then
-                    mRelatednessParametric(x, fy) = 1
+                If x = y Then
+                    mRelatednessParametric(x, y) = 1
                 Else
                     ' do they share the father?
-                    If mySire(x) = mySire(fy) Then mRelatednessParametric(x, fy) += 0.25
+                    If mySire(x) = mySire(y) Then mRelatednessParametric(x, y) += 0.25
                     ' do they share the mother?
-                    If myDam(x) = myDam(fy) Then mRelatednessParametric(x, fy) += 0.25
+                    If myDam(x) = myDam(y) Then mRelatednessParametric(x, y) += 0.25
                 End If
 
             Next
@@ -482,9 +482,9 @@ Partial Public Class CGenotypesInSample
         ' simulate the genotypes of the parents and of their offspring at each locus.
         ReDim AlleleFrequenciesParametric(Nl - 1, Na - 1)
         ReDim AlleleFrequenciesParents(Nl - 1, Na - 1)
-        ' Must follow the family loop, because MyFGT is only known once it ends. Child holds the
-        ' dam genotypes and Child2 the sire genotypes, indexed by family.
-        ReDim Child(MyFGT - 1, Nl - 1, 0 To 1), Child2(MyFGT - 1, Nl - 1, 0 To 1)
+        ' Must follow the family loop, because MyFGT is only known once it ends. Both are indexed
+        ' by family.
+        ReDim DamGenotypes(MyFGT - 1, Nl - 1, 0 To 1), SireGenotypes(MyFGT - 1, Nl - 1, 0 To 1)
 
         For i = 0 To Nl - 1 ' loop through loci
             Frequencies = BrokenStickNumbers(Na) ' generate random allele frequencies using Rousset's Broken Stick Method.
@@ -501,11 +501,11 @@ Partial Public Class CGenotypesInSample
                 aM = RandomNumberDistribution(Frequencies)
                 bM = RandomNumberDistribution(Frequencies)
 
-                Child(f, i, 0) = aF
-                Child(f, i, 1) = bF
+                DamGenotypes(f, i, 0) = aF
+                DamGenotypes(f, i, 1) = bF
 
-                Child2(f, i, 0) = aM
-                Child2(f, i, 1) = bM
+                SireGenotypes(f, i, 0) = aM
+                SireGenotypes(f, i, 1) = bM
 
                 ' record the frequency of the allele in the parent population
                 AlleleFrequenciesParents(i, aF) += 1
@@ -522,10 +522,9 @@ Partial Public Class CGenotypesInSample
                 a1 = myDam(n)
                 f = mySire(n)
 
-                ' Allele 0 of each offspring comes from the sire (Child2) and allele 1 from the
-                ' dam (Child).
-                If RandomDouble() < 0.5 Then m = Child2(f, i, 0) Else m = Child2(f, i, 1)
-                If RandomDouble() < 0.5 Then j = Child(a1, i, 0) Else j = Child(a1, i, 1)
+                ' Allele 0 of each offspring comes from the sire and allele 1 from the dam.
+                If RandomDouble() < 0.5 Then m = SireGenotypes(f, i, 0) Else m = SireGenotypes(f, i, 1)
+                If RandomDouble() < 0.5 Then j = DamGenotypes(a1, i, 0) Else j = DamGenotypes(a1, i, 1)
 
                 ' update genotypes
                 Genotypes(n, i, 0) = m
@@ -1342,7 +1341,7 @@ Loc2:
                 Dim i, n As Integer
                 For i = 0 To NLoci - 1
                     For n = 0 To NAlleles(i) - 1
-                        NewAlleleIDs(i, n) = CStr(n + 1)
+                        NewAlleleIDs(i, n) = n + 1
                     Next
                 Next
                 mAlleleIDs = NewAlleleIDs
