@@ -239,13 +239,11 @@ Public Class CGenotypesInSamples
             ' A new zeroed array is built on each rebuild, so counts do not pile up over repeated
             ' reads. Nothing in this class sets the flag, so every read here rebuilds.
             If mAlleleCountsGlobal Is Nothing Or mblnCalculatedAlleleCountsGlobal = False Then
-                Dim intN As Integer = 0
                 mAlleleCountsGlobal = New Integer(NLoci - 1, MaxNAlleles - 1) {}
                 For i As Integer = 0 To NPops - 1
                     For j As Integer = 0 To NLoci - 1
                         For k As Integer = 0 To NAlleles(j) - 1
-                            intN = mAlleleCounts(i, j, k)
-                            mAlleleCountsGlobal(j, k) += intN
+                            mAlleleCountsGlobal(j, k) += mAlleleCounts(i, j, k)
                         Next k
                     Next j
                 Next i
@@ -911,25 +909,25 @@ Public Class CGenotypesInSamples
 
     Public Function D_AllelesShared(ByVal intMethod As Integer) As Double(,)
         Dim dblD(,) As Double
-        Dim intNumAllelesTotal, intAllelesTotal, intCountSum, intLocusCount As Integer
+        Dim intNIndsTotal, intRow, intCol, intLocusCount As Integer
         Dim intPop1, intInd1, intPop2, intInd2, intLocus, intAllele11, intAllele12, intAllele21, intAllele22 As Integer
         'determine total number of individuals
-        intNumAllelesTotal = 0
+        intNIndsTotal = 0
         For intPop1 = 0 To Me.NPops - 1
-            intNumAllelesTotal += NIndsPerPop(intPop1)
+            intNIndsTotal += NIndsPerPop(intPop1)
         Next
         ' The matrix is individuals by individuals, in population order and then individual order,
         ' and self-pairs are included on the diagonal.
-        ReDim dblD(intNumAllelesTotal - 1, intNumAllelesTotal - 1)
+        ReDim dblD(intNIndsTotal - 1, intNIndsTotal - 1)
         For intPop1 = 0 To Me.NPops - 1
             For intInd1 = 0 To Me.NIndsPerPop(intPop1) - 1
                 ' The row index is this individual's running position across all populations, the
                 ' same order IndIDsList uses.
-                intAllelesTotal += 1
-                intCountSum = 0
+                intRow += 1
+                intCol = 0
                 For intPop2 = 0 To Me.NPops - 1
                     For intInd2 = 0 To Me.NIndsPerPop(intPop2) - 1
-                        intCountSum += 1
+                        intCol += 1
                         intLocusCount = 0
                         For intLocus = 0 To Me.NLoci - 1
                             intAllele11 = Me.mGenotypes(intPop1, intInd1, intLocus, 0)
@@ -938,12 +936,12 @@ Public Class CGenotypesInSamples
                             intAllele22 = Me.mGenotypes(intPop2, intInd2, intLocus, 1)
                             If intAllele11 <> -1 AndAlso intAllele12 <> -1 AndAlso intAllele21 <> -1 AndAlso intAllele22 <> -1 Then
                                 intLocusCount += 1
-                                dblD(intAllelesTotal - 1, intCountSum - 1) += (1.0# - PopulationGenetics.PAllelesShared(intMethod, intAllele11, intAllele12, intAllele21, intAllele22))
+                                dblD(intRow - 1, intCol - 1) += (1.0# - PopulationGenetics.PAllelesShared(intMethod, intAllele11, intAllele12, intAllele21, intAllele22))
                             End If
                         Next intLocus
                         ' A pair with no jointly typed locus divides 0 by 0 and leaves NaN in the
                         ' cell.
-                        dblD(intAllelesTotal - 1, intCountSum - 1) /= intLocusCount
+                        dblD(intRow - 1, intCol - 1) /= intLocusCount
                     Next intInd2
                 Next intPop2
             Next intInd1
@@ -1383,7 +1381,7 @@ Public Class CGenotypesInSamples
     'computes pairwise theta (Fst) values for each pair of populations
     Public Function ThetaWCPairwise() As Double(,)
         Dim j, k, a, b, m As Integer
-        Dim dblTemp, dblA, dblB, dblC, dblBTotal, dblNbar, dblS2, dblHbar, dblHbar1, dblHbar2, dblPBar, dblSigmaAPair, dblSigmaBPair, dblSigmaCPair As Double
+        Dim dblTemp, dblA, dblB, dblATotal, dblBTotal, dblNbar, dblS2, dblHbar, dblHbar1, dblHbar2, dblPBar, dblSigmaAPair, dblSigmaBPair, dblSigmaCPair As Double
         Dim intAllele1, intAllele2 As Integer
         Dim intNPop As Integer = 2
         Dim dblh1, dblh2 As Double
@@ -1397,7 +1395,7 @@ Public Class CGenotypesInSamples
 
         For a = 0 To mNPops - 1
             For b = a + 1 To mNPops - 1
-                dblC = 0
+                dblATotal = 0
                 dblBTotal = 0
 
                 For m = 0 To mNLoci - 1
@@ -1441,12 +1439,12 @@ Public Class CGenotypesInSamples
                             dblSigmaAPair = (dblNbar / dblS2) * (dblTemp - (1 / (dblNbar - 1)) * ((dblPBar * (1 - dblPBar)) - (dblTemp * (intNPop - 1) / intNPop) - (dblHbar / 4)))
                             dblSigmaBPair = (dblNbar / (dblNbar - 1)) * (dblPBar * (1 - dblPBar) - (intNPop - 1) * dblTemp / intNPop - (((2 * dblNbar) - 1) * dblHbar / (4 * dblNbar)))
                             dblSigmaCPair = dblHbar / 2
-                            dblC += dblSigmaAPair
+                            dblATotal += dblSigmaAPair
                             dblBTotal += (dblSigmaAPair + dblSigmaBPair + dblSigmaCPair)
                         Next k
                     End If
                 Next m
-                dblThetaPairwise(a, b) = dblC / dblBTotal
+                dblThetaPairwise(a, b) = dblATotal / dblBTotal
                 ' Negative estimates are clipped to 0. If every locus was skipped, 0/0 gives NaN;
                 ' NaN fails the < 0 test and is kept.
                 If dblThetaPairwise(a, b) < 0.0# Then dblThetaPairwise(a, b) = 0.0#
