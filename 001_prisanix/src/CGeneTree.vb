@@ -900,7 +900,7 @@ LoopDone:
                 ' A drawn time past the current period is dropped and the clock moves to the next
                 ' boundary. The exponential wait has no memory, so drawing again from there keeps
                 ' the same distribution.
-                If CurrentTimePeriod(IsoHist.TimePeriods, CoalTime) <= NewNodeTimePeriod Then GoTo MergePops
+                If CurrentTimePeriod(IsoHist.TimePeriods, CoalTime) <= NewNodeTimePeriod Then GoTo CoalesceInPeriod
             End If
 
 
@@ -916,7 +916,7 @@ LoopDone:
 
             Continue Do
 
-MergePops:
+CoalesceInPeriod:
             '~~~~ Refine interval that includes selcted event ~~~~
             U1 = RandomNumbers.RandomDouble()
             Cum = 0
@@ -1041,16 +1041,16 @@ MergePops:
     ''' </summary>
     Public Sub CombinePops(ByVal AncestralPop As CIsolationHistory.AncestralPopulation, ByRef N() As Integer, ByRef Nodes(,) As Integer)
         'this sub must combine itnto the ancestralpopulatin any populations that are left by other than by the combination of two junior populations.
-        Dim pop, pop1, pop2, i As Integer
+        Dim pop, pop1, iNode, i As Integer
         Dim j As Integer, NodeStore As Integer
 
         pop = AncestralPop.PopIndex
 
         j = 0
         For Each i In AncestralPop.DescendantPopulations
-            For pop2 = 0 To N(i) - 1
-                NodeStore = Nodes(i, pop2)
-                Nodes(i, pop2) = -1
+            For iNode = 0 To N(i) - 1
+                NodeStore = Nodes(i, iNode)
+                Nodes(i, iNode) = -1
                 Nodes(pop, j) = NodeStore
                 j += 1
             Next
