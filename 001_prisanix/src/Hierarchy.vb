@@ -286,15 +286,13 @@ getout:
     ''' recursion stops at level 0.
     ''' </summary>
     Public Function TaxonString(ByVal level As Integer, ByVal taxon As Integer) As String
-        Dim work As String
         Dim TaxonOut As String
 
         TaxonOut = Space((NLevels - level - 1) * 3) & TaxaIDs(level, taxon) & vbNewLine
 
         If level > 0 Then
             For iTaxonInTaxon As Integer = 0 To NTaxaInTaxa(level, taxon) - 1
-                work = TaxonString(level - 1, TaxaInTaxa(level, taxon, iTaxonInTaxon))
-                TaxonOut = TaxonOut & work
+                TaxonOut = TaxonOut & TaxonString(level - 1, TaxaInTaxa(level, taxon, iTaxonInTaxon))
             Next
         End If
         Return TaxonOut

@@ -147,7 +147,7 @@ Public Class UnrootedTree
         Dim Jsman As Integer
         Dim Kbig As Integer
         Dim Ksman As Integer
-        Dim lungth As Integer
+        Dim nClusters As Integer
         Dim ID() As String
         Dim NodeList() As Integer
         Dim A1 As Integer
@@ -185,29 +185,29 @@ Public Class UnrootedTree
             ' MakeTreeViewFile.
             ID(i) = i
         Next i
-        lungth = mNSamples
+        nClusters = mNSamples
         Pointer = 0
         For k = 0 To mNSamples - 3
             'set up the sums for  each taxon operational unit
-            ReDim Sums(0 To lungth - 1)
-            For i = 0 To lungth - 1
+            ReDim Sums(0 To nClusters - 1)
+            For i = 0 To nClusters - 1
                 ' The update below leaves the new node's own distance at 0, so the diagonal stays
                 ' 0 on every pass; this raises if it does not.
                 If D(i, i) <> 0 Then
                     Err.Raise(9999)
                 End If
-                For j = 0 To lungth - 1
+                For j = 0 To nClusters - 1
                     Sums(i) = Sums(i) + D(i, j)
                 Next j
             Next i
-            ReDim Q(0 To lungth - 1, 0 To lungth - 1)
+            ReDim Q(0 To nClusters - 1, 0 To nClusters - 1)
             ' 9999 is a sentinel; if no Q value falls below it, the join is refused below.
             min = 9999
-            For i = 0 To lungth - 1
-                For j = i + 1 To lungth - 1
-                    ' Divides by lungth - 2, so at least three clusters must remain. On the last
-                    ' pass of the k loop lungth is 3.
-                    Q(i, j) = D(i, j) - (Sums(i) + Sums(j)) / (lungth - 2)
+            For i = 0 To nClusters - 1
+                For j = i + 1 To nClusters - 1
+                    ' Divides by nClusters - 2, so at least three clusters must remain. On the last
+                    ' pass of the k loop nClusters is 3.
+                    Q(i, j) = D(i, j) - (Sums(i) + Sums(j)) / (nClusters - 2)
                     If Q(i, j) < min Then ' Finds minimum value in Q.
                         Imin = i
                         Jmin = j
@@ -217,8 +217,8 @@ Public Class UnrootedTree
             Next i
             If min = 9999 Then Err.Raise(9999, , "Can't find minimum rate selected distance.")
             ' Length from Imin to the new node; u + v always equals D(Imin, Jmin). For example, D
-            ' = 0.2, Sums 1.0 and 0.8, lungth 5: u = 0.1 + 0.2/6 = 0.1333, v = 0.0667.
-            u = D(Imin, Jmin) / 2 + (Sums(Imin) - Sums(Jmin)) / (2 * (lungth - 2))
+            ' = 0.2, Sums 1.0 and 0.8, nClusters 5: u = 0.1 + 0.2/6 = 0.1333, v = 0.0667.
+            u = D(Imin, Jmin) / 2 + (Sums(Imin) - Sums(Jmin)) / (2 * (nClusters - 2))
             v = D(Imin, Jmin) - u
             A1 = Pointer
             Pointer = Pointer + 1
@@ -246,12 +246,12 @@ Public Class UnrootedTree
                 RemoveStringFromArray(ID, Imin)
             End If
             ' The merged cluster goes last in ID, as it does in Store and in the compacted D.
-            ReDim Preserve ID(0 To lungth - 2)
+            ReDim Preserve ID(0 To nClusters - 2)
             ' Earlier subtrees live on inside ID, so the final strNexus nests every join.
-            ID(lungth - 2) = strNexus
+            ID(nClusters - 2) = strNexus
             ' revise the sample identification to nodes after the taxonomic identification
             ' of the otu's.
-            For branch = 0 To lungth - 1
+            For branch = 0 To nClusters - 1
                 If branch <> Imin Then
                     For i = 0 To UBound(Store(branch))
                         For j = 0 To UBound(Store(Imin))
@@ -285,47 +285,47 @@ Public Class UnrootedTree
             Next j
             'Shift the values of Store down and then replace Imin and Jmin with combined group.
             If Imin > Jmin Then
-                For i = Imin To lungth - 2
+                For i = Imin To nClusters - 2
                     Store(i) = Store(i + 1)
                 Next i
-                For j = Jmin To lungth - 3
+                For j = Jmin To nClusters - 3
                     Store(j) = Store(j + 1)
                 Next j
-                Store(lungth - 2) = temp
-                ReDim Preserve Store(0 To lungth - 2)
+                Store(nClusters - 2) = temp
+                ReDim Preserve Store(0 To nClusters - 2)
             Else
-                For j = Jmin To lungth - 2
+                For j = Jmin To nClusters - 2
                     Store(j) = Store(j + 1)
                 Next j
-                For i = Imin To lungth - 3
+                For i = Imin To nClusters - 3
                     Store(i) = Store(i + 1)
                 Next i
-                Store(lungth - 2) = temp
-                ReDim Preserve Store(0 To lungth - 2)
+                Store(nClusters - 2) = temp
+                ReDim Preserve Store(0 To nClusters - 2)
             End If
-            ' One extra row and column, at index lungth, for the new node.
-            ReDim Newd(0 To lungth, 0 To lungth)
+            ' One extra row and column, at index nClusters, for the new node.
+            ReDim Newd(0 To nClusters, 0 To nClusters)
             'Store the values of d into newd
-            For i = 0 To lungth - 1
-                For j = 0 To lungth - 1
+            For i = 0 To nClusters - 1
+                For j = 0 To nClusters - 1
                     Newd(i, j) = D(i, j)
                 Next j
             Next i
-            For m = 0 To lungth - 1
-                ' Distance from each cluster to the new node. Newd(lungth, lungth) stays 0, which
+            For m = 0 To nClusters - 1
+                ' Distance from each cluster to the new node. Newd(nClusters, nClusters) stays 0, which
                 ' keeps the diagonal zero for the check above.
-                Newd(m, lungth) = (Newd(Imin, m) + Newd(Jmin, m) - Newd(Imin, Jmin)) / 2
-                Newd(lungth, m) = Newd(m, lungth)
+                Newd(m, nClusters) = (Newd(Imin, m) + Newd(Jmin, m) - Newd(Imin, Jmin)) / 2
+                Newd(nClusters, m) = Newd(m, nClusters)
             Next m
             ' look up values of cladistic branches to remove the value of Imin and Jmin.
-            ReDim D(0 To lungth - 2, 0 To lungth - 2)
+            ReDim D(0 To nClusters - 2, 0 To nClusters - 2)
             Isman = 0
             Jsman = 0
-            For i = 0 To lungth
+            For i = 0 To nClusters
                 If i <> Imin And i <> Jmin Then
                     Isman = Isman + 1
                     Jsman = 0
-                    For j = 0 To lungth
+                    For j = 0 To nClusters
                         If j <> Imin And j <> Jmin Then
                             Jsman = Jsman + 1
                             D(Isman - 1, Jsman - 1) = Newd(i, j)
@@ -333,7 +333,7 @@ Public Class UnrootedTree
                     Next j
                 End If
             Next i
-            lungth = lungth - 1
+            nClusters = nClusters - 1
         Next k
         'finish the tree construction
         v = D(0, 1)
@@ -384,7 +384,7 @@ Public Class UnrootedTree
         Dim v As Double
         Dim Kbig As Integer
         Dim Ksman As Integer
-        Dim lungth As Integer
+        Dim nClusters As Integer
         Dim ID() As String
         Dim NodeList() As Integer
         Dim t1 As Integer
@@ -421,12 +421,12 @@ Public Class UnrootedTree
         For i = 0 To mNSamples - 1
             ID(i) = i
         Next i
-        lungth = mNSamples
+        nClusters = mNSamples
         Pointer = 0
         For k = 0 To mNSamples - 3
             QMin = 9999
-            For i = 0 To lungth - 1
-                For j = i + 1 To lungth - 1
+            For i = 0 To nClusters - 1
+                For j = i + 1 To nClusters - 1
                     If D(i, j) < QMin Then ' Finds minimum value in Q.
                         Imin = i
                         Jmin = j
@@ -467,11 +467,11 @@ Public Class UnrootedTree
                 RemoveStringFromArray(ID, Jmin)
                 RemoveStringFromArray(ID, Imin)
             End If
-            ReDim Preserve ID(0 To lungth - 2)
-            ID(lungth - 2) = strNexus
+            ReDim Preserve ID(0 To nClusters - 2)
+            ID(nClusters - 2) = strNexus
             ' revise the sample identification to nodes after the taxonomic identification
             ' of the otu's.
-            For branch = 0 To lungth - 1
+            For branch = 0 To nClusters - 1
                 If branch <> Imin Then
                     For i = 0 To UBound(Store(branch))
                         For j = 0 To UBound(Store(Imin))
@@ -506,23 +506,23 @@ Public Class UnrootedTree
                 NodeList(j + n1) = Store(Jmin)(j)
             Next j
             'Record heights
-            ReDim Preserve H(0 To lungth)
-            H(lungth) = Height
-            ReDim Newd(0 To lungth, 0 To lungth)
+            ReDim Preserve H(0 To nClusters)
+            H(nClusters) = Height
+            ReDim Newd(0 To nClusters, 0 To nClusters)
             'Store the values of d into newd
-            For i = 0 To lungth - 1
-                For j = 0 To lungth - 1
+            For i = 0 To nClusters - 1
+                For j = 0 To nClusters - 1
                     Newd(i, j) = D(i, j)
                 Next j
             Next i
-            Dim newFittedDistance As Double
-            For m = 0 To lungth - 1
+            Dim newDistance As Double
+            For m = 0 To nClusters - 1
                 If m <> Imin AndAlso m <> Jmin Then
                     ' Size-weighted mean. For example, sizes 1 and 2 with distances 0.2 and 0.3
                     ' give (0.2 + 0.6) / 3 = 0.2667.
-                    newFittedDistance = ((Newd(Imin, m)) * n1 + (Newd(Jmin, m)) * n2) / (n1 + n2)
-                    Newd(m, lungth) = newFittedDistance
-                    Newd(lungth, m) = newFittedDistance
+                    newDistance = ((Newd(Imin, m)) * n1 + (Newd(Jmin, m)) * n2) / (n1 + n2)
+                    Newd(m, nClusters) = newDistance
+                    Newd(nClusters, m) = newDistance
                 End If
             Next m
             ' look up values of cladistic branches to remove the value of Imin and Jmin.
@@ -534,34 +534,34 @@ Public Class UnrootedTree
                 RemoveDoubleFromArray(H, Imin)
             End If
             If Imin > Jmin Then
-                For i = Imin To lungth - 2
+                For i = Imin To nClusters - 2
                     Store(i) = Store(i + 1)
                 Next i
-                For j = Jmin To lungth - 3
+                For j = Jmin To nClusters - 3
                     Store(j) = Store(j + 1)
                 Next j
-                Store(lungth - 2) = NodeList
-                ReDim Preserve Store(0 To lungth - 2)
+                Store(nClusters - 2) = NodeList
+                ReDim Preserve Store(0 To nClusters - 2)
             Else
-                For j = Jmin To lungth - 2
+                For j = Jmin To nClusters - 2
                     Store(j) = Store(j + 1)
                 Next j
-                For i = Imin To lungth - 3
+                For i = Imin To nClusters - 3
                     Store(i) = Store(i + 1)
                 Next i
-                Store(lungth - 2) = NodeList
-                ReDim Preserve Store(0 To lungth - 2)
+                Store(nClusters - 2) = NodeList
+                ReDim Preserve Store(0 To nClusters - 2)
             End If
-            ReDim D(0 To lungth - 2, 0 To lungth - 2)
+            ReDim D(0 To nClusters - 2, 0 To nClusters - 2)
             Dim counter As Integer
             Dim interior As Integer
             counter = 0
             interior = 0
-            For i = 0 To lungth
+            For i = 0 To nClusters
                 If i <> Imin And i <> Jmin Then
                     counter = counter + 1
                     interior = 0
-                    For j = 0 To lungth
+                    For j = 0 To nClusters
                         If j <> Imin And j <> Jmin Then
                             interior = interior + 1
                             D(counter - 1, interior - 1) = Newd(i, j)
@@ -569,7 +569,7 @@ Public Class UnrootedTree
                     Next j
                 End If
             Next i
-            lungth = lungth - 1
+            nClusters = nClusters - 1
         Next k
         'finish the tree construction
         Height = D(0, 1) / 2
