@@ -89,10 +89,8 @@ Public Class DistanceMatrix
         Dim i As Int32
         Dim strLine As String
         ReDim mD(mNPops - 1, mNPops - 1)
-        Dim blnGoodRead As Boolean
         Dim strData2 As String
         Dim j As Int32
-        Dim strAr() As String
         Try
             For i = 0 To mNPops - 1
                 strLine = strData(i + 1)
@@ -109,37 +107,19 @@ Public Class DistanceMatrix
                 ' Text still left after the expected fields means the row has more values than its
                 ' position allows. The read is reported and fails.
                 If strLine.Length > 0 Then
-                    strAr = New [String](4) {}
-                    strAr(0) = "There seems to be extra text in data for  "
-                    strAr(1) = IDs(i)
-                    strAr(2) = "." & ControlChars.CrLf & ControlChars.CrLf & "The extra text is: '"
-                    strAr(3) = strLine
-                    strAr(4) = "'"
-                    MessageBox.Show(String.Concat(strAr), "Read Matrix From File", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
-                    blnGoodRead = False
-                    GoTo Continue1
+                    MessageBox.Show("There seems to be extra text in data for  " & IDs(i) & "." & ControlChars.CrLf & ControlChars.CrLf & "The extra text is: '" & strLine & "'", "Read Matrix From File", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
+                    Return False
                 End If
             Next i
         Catch ex As Exception
-            strAr = New [String](5) {}
-            strAr(0) = "There was an error reading the distance file." & ControlChars.CrLf & ControlChars.CrLf & "The error occured at line "
             ' The +2 adds one for the title line and one for one-based numbering. It counts lines
             ' after blank lines have been removed, so it can differ from the file.
-            strAr(1) = (i + 2).ToString
-            strAr(2) = "." & ControlChars.CrLf & ControlChars.CrLf & "The text at that line is : '"
-            strAr(3) = strData(i + 1)
-            strAr(4) = "'" & ControlChars.CrLf & ControlChars.CrLf & "Windows has described the problem as: "
-            strAr(5) = Err.Description
-            MessageBox.Show(String.Concat(strAr), "Read Distance Matrix", MessageBoxButtons.OK, MessageBoxIcon.Information)
-            blnGoodRead = False
-            GoTo Continue1
+            MessageBox.Show("There was an error reading the distance file." & ControlChars.CrLf & ControlChars.CrLf & "The error occured at line " & (i + 2).ToString & "." & ControlChars.CrLf & ControlChars.CrLf & "The text at that line is : '" & strData(i + 1) & "'" & ControlChars.CrLf & ControlChars.CrLf & "Windows has described the problem as: " & Err.Description, "Read Distance Matrix", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return False
         End Try
 
 
         Return True
-Continue1:
-        ' This line is reached only through the GoTo, where blnGoodRead is always False.
-        Return blnGoodRead
     End Function
 
 
