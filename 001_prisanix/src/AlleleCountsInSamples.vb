@@ -244,7 +244,7 @@ Public Class AlleleCountsInSamples
             lngSum_Ni_Squared = 0
             For lngPop = 0 To intNPs - 1
                 lngSum_Ni = lngSum_Ni + SampleSizes(lngPop, lngLocus)
-                lngSum_Ni_Squared = lngSum_Ni_Squared + CDbl(SampleSizes(lngPop, lngLocus)) ^ 2
+                lngSum_Ni_Squared = lngSum_Ni_Squared + SampleSizes(lngPop, lngLocus) ^ 2
             Next lngPop
             dblNc = lngSum_Ni / intNPs
             ' With r samples, s2 is (sum n - sum n² / sum n) / (r - 1). For sizes 10 and 20: (30 -
@@ -430,7 +430,7 @@ Public Class AlleleCountsInSamples
         Dim dblSumB As Double
         Dim dblBeta As Double
 
-        Dim dblaAlpha As Double
+        Dim dblAlpha As Double
         Dim dblBetaPart1 As Double
         Dim dblBetaPart2 As Double
         Dim tmpPairwise(,) As Double
@@ -454,7 +454,7 @@ Public Class AlleleCountsInSamples
                     lngSampleSizeA = SampleSizes(lngPopA, lngLocus)
                     lngSampleSizeB = SampleSizes(lngPopB, lngLocus)
                     lngSampleSizeAB = lngSampleSizeA + lngSampleSizeB
-                    lngNA2PlusNB2 = (System.Math.Pow(CDbl(lngSampleSizeA), 2.0)) + (System.Math.Pow(CDbl(lngSampleSizeB), 2.0))
+                    lngNA2PlusNB2 = (System.Math.Pow(lngSampleSizeA, 2.0)) + (System.Math.Pow(lngSampleSizeB, 2.0))
                     dblNc = (lngSampleSizeAB) / 2.0
                     ' For sizes 10 and 20: 30 - 500/30 = 13.33, the pair's counterpart of s2 in
                     ' ThetaWC.
@@ -471,8 +471,8 @@ Public Class AlleleCountsInSamples
 
                         dblACorrected = dblA - (1 / (dblNc - 1)) * (((dblAllelePfreqSampleAB) * (1 - dblAllelePfreqSampleAB)) - (0.5 * (dblA)))
 
-                        dblaAlpha = (dblAMinusNSum - 1) / (dblNc - 1)
-                        dblBetaPart1 = dblaAlpha
+                        dblAlpha = (dblAMinusNSum - 1) / (dblNc - 1)
+                        dblBetaPart1 = dblAlpha
                         dblBetaPart1 = dblBetaPart1 * (dblAllelePfreqSampleAB * (1 - dblAllelePfreqSampleAB))
                         dblBetaPart2 = 1 + (dblNc - dblAMinusNSum) / (dblNc - 1)
                         dblBetaPart2 = dblBetaPart2 * ((dblA) / 2)
@@ -1144,16 +1144,16 @@ Public Class AlleleCountsInSamples
         Dim lngLocus As Integer
         Dim intNLoci As Integer
         Dim NA() As Integer
-        Dim na2(,) As Integer
+        Dim IDs(,) As Integer
 
         intNLoci = mNLoci
         NA = NAlleles
-        na2 = AlleleIDs
+        IDs = AlleleIDs
         blnIsNumeric = True
 
         For lngLocus = 0 To intNLoci - 1
             For lngAllele = 0 To NA(lngLocus) - 1
-                If IsNumeric(na2(lngLocus, lngAllele)) = False Then
+                If IsNumeric(IDs(lngLocus, lngAllele)) = False Then
                     blnIsNumeric = False
                     Exit For
                 End If
