@@ -33,26 +33,26 @@ Public Class GenotypesInSample_WithNulls
         Dim RandomNum As Double = RandomDouble()
         Dim Cumulative As Double = 0
         Dim Allele As Integer
-        Dim counter2 As Double = 0
+        Dim alleleFound As Double = 0
         For Allele = 0 To NAlleles(locus) - 1
             Cumulative += AlleleFrequenciesNullAdjusted(locus, Allele)
             If Cumulative >= RandomNum Then
-                counter2 = -1
+                alleleFound = -1
                 Exit For
             End If
         Next Allele
         ' Without the flag, a loop that ends normally leaves Allele equal to NAlleles(locus).
-        If counter2 = 0 Then Allele = -1
+        If alleleFound = 0 Then Allele = -1
         Return Allele
     End Function
 
     Public Function EstimateNullAlleleFrequencies_EM() As Double()
         Dim j, k, index As Integer
         Dim nmm As Integer
-        Dim nhatmm As Double = 0
+        Dim betaBest As Double = 0
         Dim d As Double
         Dim dn As Double
-        Dim nmm_max As Integer = 100
+        Dim nRuns As Integer = 100
         Dim Counts(,) As Integer
 
         ReDim AlleleFrequenciesNullAdjusted(NLoci - 1, MaxNAlleles - 1)
@@ -68,7 +68,7 @@ Public Class GenotypesInSample_WithNulls
             If NullPresent(j) = True Then
                 Dim allele As Integer
                 Dim pp As Double
-                Dim beta, betaopt As Double
+                Dim beta, pnBest As Double
                 allele = NAlleles(j)
                 Dim Frequencies(allele - 1) As Double
                 Dim FrequenciesAll(allele - 1) As Double
@@ -88,20 +88,18 @@ Public Class GenotypesInSample_WithNulls
                     Next k
                 Next index
                 d = -999999
-                betaopt = -1
+                pnBest = -1
                 ' Each EM run starts from random values and may end at a different optimum. So 100
                 ' runs are made and the one with the highest log-likelihood is kept. A
                 ' log-likelihood of exactly 0, or at or below -999999, is never accepted.
-                For jj As Integer = 0 To nmm_max - 1
+                For jj As Integer = 0 To nRuns - 1
                     EstimateNullAlleleFrequencyForLocus_EM(Counts, nmm, Frequencies, pp, beta)
                     dn = CDbl(LogLikelihoodAlleleFrequencies(Counts, nmm, Frequencies, pp, beta))
                     If dn <> 0 Then
                         If dn > d Then
                             d = dn
-                            ' betaopt receives the null frequency pp and nhatmm receives the
-                            ' missing-data rate beta.
-                            betaopt = pp
-                            nhatmm = beta
+                            pnBest = pp
+                            betaBest = beta
                             For k = 0 To allele - 1
                                 FrequenciesAll(k) = Frequencies(k)
                             Next k
@@ -111,10 +109,10 @@ Public Class GenotypesInSample_WithNulls
                 For k = 0 To NAlleles(j) - 1
                     AlleleFrequenciesNullAdjusted(j, k) = FrequenciesAll(k)
                 Next k
-                NullFrequency(j) = betaopt
+                NullFrequency(j) = pnBest
                 ' Raised when no run was accepted.
                 If NullFrequency(j) = -1 Then Err.Raise(9999)
-                BetaEstimated(j) = nhatmm
+                BetaEstimated(j) = betaBest
             End If
         Next j
 
@@ -171,7 +169,7 @@ Public Class GenotypesInSample_WithNulls
         Dim nn As Integer
         nn = NInds
 
-        Dim sum, pSum As Double
+        Dim sum, p_i As Double
         Dim terms() As Double = BrokenStickNumbers(allele + 1)
         For index = 0 To allele - 1
             p(index) = terms(index)
@@ -184,10 +182,10 @@ Public Class GenotypesInSample_WithNulls
         Do
             For index = 0 To allele - 1
                 Observed = Counts(index, index)
-                pSum = p(index)
+                p_i = p(index)
                 ' An apparent homozygote i/i is truly i/i (p²) or i/null (2·p·pn), so it carries
                 ' 2·(p+pn)/(p+2pn) expected copies of i.
-                pnew(index) = (2 * Observed * (pSum + pn)) / (pSum + 2 * pn)
+                pnew(index) = (2 * Observed * (p_i + pn)) / (p_i + 2 * pn)
                 For c = 0 To allele - 1
                     If index <> c Then
                         If index < c Then AddTerm = Counts(index, c)
@@ -197,16 +195,16 @@ Public Class GenotypesInSample_WithNulls
                 Next c
                 ' A blank individual is missing with weight beta or null/null with weight
                 ' (1-beta)·pn². Only the missing share carries 2·p copies of allele i.
-                pnew(index) = pnew(index) + (2 * nmm * beta / (beta + pn ^ 2 - beta * pn ^ 2)) * pSum
+                pnew(index) = pnew(index) + (2 * nmm * beta / (beta + pn ^ 2 - beta * pn ^ 2)) * p_i
                 pnew(index) = pnew(index) / (2 * nn)
             Next index
 
             sum = 0
             For index = 0 To allele - 1
                 Observed = Counts(index, index)
-                pSum = p(index)
+                p_i = p(index)
                 ' Expected null copies from an apparent homozygote: 2pn/(p+2pn).
-                sum = sum + Observed * (2 * pn) / (pSum + 2 * pn)
+                sum = sum + Observed * (2 * pn) / (p_i + 2 * pn)
             Next index
             sum = sum + (2 * nmm * ((1 - beta) * pn ^ 2 + beta * pn) / (beta + pn ^ 2 - beta * pn ^ 2))
             sum = sum / (2 * nn)

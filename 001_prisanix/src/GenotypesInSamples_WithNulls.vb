@@ -32,7 +32,7 @@ Public Class GenotypesInSamples_WithNulls
 
         Dim N_iterations As Integer = 100
 
-        Dim i, j, k, l, m, n, IndID_A, IndID_B As Integer
+        Dim i, j, k, l, m, n, AlleleA, AlleleB As Integer
         Dim nn, oo, Ln_like As Double
         Dim f As Integer
         Dim NonNullMissingAlleleTTT As Integer
@@ -78,16 +78,16 @@ Public Class GenotypesInSamples_WithNulls
                     ReDim BCounts(0 To NonNullMissingAlleleTTT - 1, 0 To NonNullMissingAlleleTTT - 1)
 
                     For j = 0 To Me.NIndsPerPop(i) - 1
-                        IndID_A = mGenotypes(i, j, n, 0)
-                        IndID_B = mGenotypes(i, j, n, 1)
-                        If IndID_A = -1 Or IndID_B = -1 Then
+                        AlleleA = mGenotypes(i, j, n, 0)
+                        AlleleB = mGenotypes(i, j, n, 1)
+                        If AlleleA = -1 Or AlleleB = -1 Then
                             MissingAllele = MissingAllele + 1
                         Else
                             ' Orders each genotype so that only the upper triangle of BCounts (A
                             ' <= B) is filled. The EM and likelihood routines read only that
                             ' triangle.
-                            If IndID_B < IndID_A Then Call Sorting.SwapIntegers(IndID_A, IndID_B)
-                            BCounts(IndID_A, IndID_B) = BCounts(IndID_A, IndID_B) + 1
+                            If AlleleB < AlleleA Then Call Sorting.SwapIntegers(AlleleA, AlleleB)
+                            BCounts(AlleleA, AlleleB) = BCounts(AlleleA, AlleleB) + 1
                         End If
                     Next
 
@@ -220,7 +220,7 @@ Public Class GenotypesInSamples_WithNulls
         ReDim p(0 To NoNullAlleles - 1) 'iterative estiamte of the allele frequency (not including the NULL allele)
         Dim pp(0 To NoNullAlleles - 1) As Double 'summation of the allele frequency and the frequency of the NULL allele
         Dim pn_new, beta_new As Double 'iterative estimate of the null allele frequency, and beta
-        Dim dist, Sum_pp_plus_pn As Double
+        Dim dist, p_i As Double
         ' NoNullAlleles + 1 random starting values: the first NoNullAlleles go to p, and the last
         ' one to pn.
         Dim Starts() As Double = RandomNumbers.BrokenStickNumbers(NoNullAlleles + 1)
@@ -238,13 +238,13 @@ Public Class GenotypesInSamples_WithNulls
 
 
                 k = Counts(i, i)
-                Sum_pp_plus_pn = p(i)
+                p_i = p(i)
 
-                If Sum_pp_plus_pn + 2 * pn > 0 Then
+                If p_i + 2 * pn > 0 Then
                     ' An observed homozygote i/i may really be i/null. Its expected share of i
                     ' copies is 2k(p + pn)/(p + 2pn). For example, p = 0.3 and pn = 0.1 gives 2k *
                     ' 0.4 / 0.5 = 1.6k.
-                    pp(i) = (2 * k) * (Sum_pp_plus_pn + pn) / (Sum_pp_plus_pn + 2 * pn)
+                    pp(i) = (2 * k) * (p_i + pn) / (p_i + 2 * pn)
                 End If
 
                 For j = 0 To NoNullAlleles - 1
@@ -259,7 +259,7 @@ Public Class GenotypesInSamples_WithNulls
                 ' beta + pn^2 - beta pn^2 is the probability of a blank genotype, (1 - beta)pn^2 +
                 ' beta. The test skips the term instead of dividing by zero.
                 If beta + pn ^ 2 - beta * pn ^ 2 > 0 Then
-                    pp(i) += 2 * nmm * beta / (beta + pn ^ 2 - beta * pn ^ 2) * Sum_pp_plus_pn
+                    pp(i) += 2 * nmm * beta / (beta + pn ^ 2 - beta * pn ^ 2) * p_i
                 End If
 
                 ' Dividing by 2N turns expected allele copies into a frequency.
@@ -270,9 +270,9 @@ Public Class GenotypesInSamples_WithNulls
             pn_new = 0
             For i = 0 To NoNullAlleles - 1
                 k = Counts(i, i)
-                Sum_pp_plus_pn = p(i)
-                If Sum_pp_plus_pn + 2 * pn > 0 Then
-                    pn_new += k * (2 * pn) / (Sum_pp_plus_pn + 2 * pn)
+                p_i = p(i)
+                If p_i + 2 * pn > 0 Then
+                    pn_new += k * (2 * pn) / (p_i + 2 * pn)
                 End If
             Next
             If beta + pn ^ 2 - beta * pn ^ 2 > 0 Then
@@ -318,7 +318,7 @@ Public Class GenotypesInSamples_WithNulls
 
         Dim i, j As Integer
         Dim TempIndex(0 To 1), TempID_A, TempID_B As Integer
-        Dim P_genotype, PnonNull, Pnull_and_nonnull, Pnull_and_null As Double
+        Dim P_genotype, PnonNull, Phet, Pnull_and_null As Double
         Dim NAlleles_NullPresent As Integer
         NAlleles_NullPresent = p.Length
 
@@ -339,10 +339,10 @@ Public Class GenotypesInSamples_WithNulls
 
                     If i <> j Then
                         ' A heterozygote i/j has probability (1 - beta) * 2 * p_i * p_j.
-                        Pnull_and_nonnull = (1 - beta) * 2 * p(i) * p(j)
+                        Phet = (1 - beta) * 2 * p(i) * p(j)
 
-                        If Pnull_and_nonnull = 0 And Counts(i, j) > 0 Then Call Err.Raise(9999)
-                        LogLike = LogLike + Counts(i, j) * Math.Log(Pnull_and_nonnull)
+                        If Phet = 0 And Counts(i, j) > 0 Then Call Err.Raise(9999)
+                        LogLike = LogLike + Counts(i, j) * Math.Log(Phet)
                         If Double.IsNaN(LogLike) Then Call Err.Raise(9999)
                     End If
 
