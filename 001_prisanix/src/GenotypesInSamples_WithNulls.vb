@@ -35,7 +35,7 @@ Public Class GenotypesInSamples_WithNulls
         Dim i, j, k, l, m, n, AlleleA, AlleleB As Integer
         Dim nn, oo, Ln_like As Double
         Dim f As Integer
-        Dim NonNullMissingAlleleTTT As Integer
+        Dim NNonNullAlleles As Integer
 
         ReDim AlleleFrequenciesNullAdjusted(0 To NPops - 1, 0 To NLoci - 1, 0 To MaxNAlleles - 1)
         ReDim NullFrequency(0 To NPops - 1, 0 To NLoci - 1)
@@ -62,20 +62,20 @@ Public Class GenotypesInSamples_WithNulls
 
             If Me.NullPresent(n) = True Then
 
-                NonNullMissingAlleleTTT = NAlleles(n)
+                NNonNullAlleles = NAlleles(n)
 
                 'iterate over populations
                 For i = 0 To NPops - 1
 
                     ' The arrays are re-allocated for each population, so a short result from one
                     ' population cannot leave stale values for the next.
-                    ReDim AlleleFrequencyTemp_NullPresent(0 To NonNullMissingAlleleTTT - 1)
-                    ReDim AlleleFrequencyInitial_NullPresent(0 To NonNullMissingAlleleTTT - 1)
+                    ReDim AlleleFrequencyTemp_NullPresent(0 To NNonNullAlleles - 1)
+                    ReDim AlleleFrequencyInitial_NullPresent(0 To NNonNullAlleles - 1)
 
                     Dim BCounts(,) As Integer
                     Dim MissingAllele As Integer = 0
                     'organize genotype counts into the table
-                    ReDim BCounts(0 To NonNullMissingAlleleTTT - 1, 0 To NonNullMissingAlleleTTT - 1)
+                    ReDim BCounts(0 To NNonNullAlleles - 1, 0 To NNonNullAlleles - 1)
 
                     For j = 0 To Me.NIndsPerPop(i) - 1
                         AlleleA = mGenotypes(i, j, n, 0)
@@ -111,7 +111,7 @@ Public Class GenotypesInSamples_WithNulls
                                 Ln_like = LogLikelihood_LastParamEstimate
                                 BetaInitial = BetaTemp_NullPresent
                                 'save this set of parameter estimates
-                                For j = 0 To NonNullMissingAlleleTTT - 1
+                                For j = 0 To NNonNullAlleles - 1
                                     AlleleFrequencyInitial_NullPresent(j) = AlleleFrequencyTemp_NullPresent(j)
                                 Next
                                 NullFrequencyInitial = NullFrequencyTemp
